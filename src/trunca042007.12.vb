@@ -39,7 +39,7 @@ Partial Public Class trunca042007
                     ' Mod 224 = 9, plus 32 = 41, which is ")".
                     bten = ((bten + temp) Mod 224)
                     bten = bten + Asc(" ")
-                    to_text = to_text & Chr$(bten)
+                    to_text = to_text & Chr(bten)
                 End If
             Next i
         Catch ex As Exception

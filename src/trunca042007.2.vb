@@ -91,8 +91,8 @@ Partial Public Class trunca042007
                 Gera_Xml2("Licença Inválida ou inexistente!", caminho)
                 xMensagem = "Licença Inválida ou inexistente!"
 
-                Dim m_ObjAluno As New clAluno(xMensagem, ObjEscola, ObjAluno)
-                Return m_ObjAluno
+                Dim m_ObjAluno2 As New clAluno(xMensagem, ObjEscola, ObjAluno)
+                Return m_ObjAluno2
             End If
 
             ' xAnoLectivo is a Short, so a stored year above 32767 raises in the conversion and

@@ -1431,7 +1431,7 @@ Partial Public Class trunca042007
                 ResultadoString = ResultadoString + "and Nocturno_turmas.AnoLectivoOferta in (Nocturno_turmas.AnoLectivo-2, Nocturno_turmas.AnoLectivo-1,Nocturno_turmas.AnoLectivo) "
 
                 ' The CASE expression is repeated verbatim because SQL Server does not accept the
-                ' Ano alias in GROUP BY. The SELECT, WHERE and GROUP BY copies must stay
+                ' Ano alias in GROUP BY or HAVING. The SELECT, WHERE, GROUP BY and HAVING copies must stay
                 ' identical, including the way AnoLectivo is inserted as a number.
                 ResultadoString = ResultadoString + "GROUP BY case when NocturnoIdent.AnoLectivo1 = " & CStr(AnoLectivo) & " then 10 else case when NocturnoIdent.AnoLectivo2=" & CStr(AnoLectivo) & " then 11 else 12 end end, Nocturno_Turmas.Turma, Ident.NUMERO, Ident.NASCIMENTO, Ident.BI, Ident.NFiscal, Ident.Data_BI, Ident.BI_Validade, Ident.Residencia, "
                 ResultadoString = ResultadoString + "Nocturno.AnoLectivo, Ident.NOME, Ident.SEXO,Ident.Data_Alt, Ident.Hora_Alt, "
@@ -1457,10 +1457,10 @@ Partial Public Class trunca042007
 
                 ElseIf turma = "" Then
 
-                    ResultadoString = ResultadoString & "Having (Nocturno.AnoLectivo = " & CStr(AnoLectivo) & " AND Nocturno.Sistema = 'ENSPROF' AND Ano='" & Replace(ano, "'", "''") & "') "
+                    ResultadoString = ResultadoString & "Having (Nocturno.AnoLectivo = " & CStr(AnoLectivo) & " AND Nocturno.Sistema = 'ENSPROF' AND case when NocturnoIdent.AnoLectivo1 = " & CStr(AnoLectivo) & " then 10 else case when NocturnoIdent.AnoLectivo2=" & CStr(AnoLectivo) & " then 11 else 12 end end='" & Replace(ano, "'", "''") & "') "
 
                 Else
-                    ResultadoString = ResultadoString & "Having (Nocturno.AnoLectivo = " & CStr(AnoLectivo) & " AND Nocturno.Sistema = 'ENSPROF' AND Ano='" & Replace(ano, "'", "''") & "' AND Nocturno.Turma='" & Replace(turma, "'", "''") & "' ) "
+                    ResultadoString = ResultadoString & "Having (Nocturno.AnoLectivo = " & CStr(AnoLectivo) & " AND Nocturno.Sistema = 'ENSPROF' AND case when NocturnoIdent.AnoLectivo1 = " & CStr(AnoLectivo) & " then 10 else case when NocturnoIdent.AnoLectivo2=" & CStr(AnoLectivo) & " then 11 else 12 end end='" & Replace(ano, "'", "''") & "' AND Nocturno_Turmas.Turma='" & Replace(turma, "'", "''") & "' ) "
 
                 End If
 

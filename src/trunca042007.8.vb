@@ -231,6 +231,7 @@ Partial Public Class trunca042007
 
             Dim vasio As String = ""
 
+            Linhaestabelecimentos.Codigo_Escola = codigo_escola
             Linhaestabelecimentos.Nome_escola = nome_escola
             Linhaestabelecimentos.Mail_Escola = mail_escola
 

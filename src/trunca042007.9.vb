@@ -126,7 +126,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -177,7 +177,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -223,7 +223,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -245,7 +245,7 @@ Partial Public Class trunca042007
                 ' In VB, a Nothing string equals "", so a missing turma is treated as no class
                 ' filter. An ano of "0" also means no year filter.
                 If ano_escolar <> "" And turma <> "" And ano_escolar <> "0" Then
-                    str_rs = str_rs & "Having Nocturno.Sistema = 'NOCTURNO' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Nocturno.Ciclo = '" & Replace(ano_escolar, "'", "''") & "' AND Turma = '" & Replace(turma, "'", "''") & "' "
+                    str_rs = str_rs & "Having Nocturno.Sistema = 'NOCTURNO' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Nocturno.Ciclo = '" & Replace(ano_escolar, "'", "''") & "' AND Nocturno.Turma = '" & Replace(turma, "'", "''") & "' "
                 ElseIf ano_escolar <> "" And ano_escolar <> "0" Then
                     str_rs = str_rs & "Having Nocturno.Sistema = 'NOCTURNO' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Nocturno.Ciclo = '" & Replace(ano_escolar, "'", "''") & "' "
                 ElseIf turma <> "" Then
@@ -296,7 +296,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -355,7 +355,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -398,7 +398,7 @@ Partial Public Class trunca042007
                             Case 0
                                 ano_turma = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -440,11 +440,11 @@ Partial Public Class trunca042007
                             "end end, Nocturno.Turma, Nocturno.AnoLectivo, Nocturno.Sistema, Nocturno_Turmas.ConsultaWeb1, Nocturno_Turmas.ConsultaWeb2, Nocturno_Turmas.ConsultaWeb3 "
                     'Buscar por ano_escolar e turma
                     If ano_escolar <> "" And turma <> "" And ano_escolar <> "0" Then
-                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Ciclo = '" & Replace(ano_escolar, "'", "''") & "' AND Turma = '" & Replace(turma, "'", "''") & "' "
+                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Max(Ciclo) = '" & Replace(ano_escolar, "'", "''") & "' AND Nocturno.Turma = '" & Replace(turma, "'", "''") & "' "
                     ElseIf ano_escolar <> "" And ano_escolar <> "0" Then
-                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Ciclo = '" & Replace(ano_escolar, "'", "''") & "' "
+                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Max(Ciclo) = '" & Replace(ano_escolar, "'", "''") & "' "
                     ElseIf turma <> "" Then
-                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Turma = '" & Replace(turma, "'", "''") & "' "
+                        str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " AND Nocturno.Turma = '" & Replace(turma, "'", "''") & "' "
                     Else
                         str_rs = str_rs & "Having Nocturno.Sistema = 'ENSPROF' AND Nocturno.AnoLectivo=" & ano_lectivo & " "
                     End If
@@ -486,7 +486,7 @@ Partial Public Class trunca042007
                                 Case 0
                                     ano_turma = "Pré"
                             End Select
-                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                             lista_Turmas.Add(subturmas)
                             Rs_A.MoveNext()
                         Loop
@@ -574,7 +574,7 @@ Partial Public Class trunca042007
                                 Case 0
                                     ano_turma = "Pré"
                             End Select
-                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento)
+                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
                             lista_Turmas.Add(subturmas)
                             Rs_A.MoveNext()
                         Loop
@@ -587,6 +587,7 @@ Partial Public Class trunca042007
             Dim str_erro As String = ""
             ' The name and e-mail are copied into Escola only on success. A result built in the
             ' Catch keeps the empty strings from the constructor.
+            Escola.Codigo_Escola = codigo_escola
             Escola.Nome_escola = nome_escola
             Escola.Mail_Escola = mail_escola
             Dim objTurmas As New clTurmas(str_erro, Escola, lista_Turmas)
