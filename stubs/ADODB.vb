@@ -72,8 +72,9 @@ Namespace ADODB
             csb.Database = Base
             csb.Username = Valor(partes, "User ID")
             csb.Password = Valor(partes, "Password")
-            ' public holds the T-SQL functions of stubs/tsql.sql.
-            csb.SearchPath = Valor(partes, "Initial Catalog").ToLowerInvariant() & ",public"
+            ' public holds the T-SQL functions of stubs/tsql.sql; pg_temp, where #tables go, comes
+            ' last so that #Nocturno does not hide Nocturno.
+            csb.SearchPath = Valor(partes, "Initial Catalog").ToLowerInvariant() & ",public,pg_temp"
             Npg = New NpgsqlConnection(csb.ConnectionString)
             Npg.Open()
         End Sub
