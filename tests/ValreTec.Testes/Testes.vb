@@ -110,11 +110,14 @@ Public Class Testes
     End Sub
 
     <Fact>
-    Public Sub ListaFaltasAluno_DaBaseProfissionalComPeriodoPelasDatas()
+    Public Sub ListaFaltasAluno_DaBaseProfissionalComPeriodoPelasDatasSeaTiver()
         Dim r As clFaltas = t.ListaFaltasAluno(501, Caminho(Profissional))
         Assert.Equal("", r.MSG)
         Assert.Equal("501|Física e Química ( 2º Ano)|FQ ( 2º Ano)|I|2|2|2026-02-10",
                      Texto(r.ListaFaltas, Function(f) {f.NUMERO, f.Disciplina, f.DisciplinaReduzido, f.Falta, f.Tempo, f.Periodo, f.Data.ToString("yyyy-MM-dd")}))
+        Dim geral As clFaltas = t.ListaFaltasAluno(102, Caminho(Profissional))
+        Assert.Equal("", geral.MSG)
+        Assert.Equal("102|Mat|I|1", Texto(geral.ListaFaltas, Function(f) {f.NUMERO, f.DisciplinaReduzido, f.Falta, f.Periodo}))
     End Sub
 
     ' Licenças is empty, so every function behind the licence check refuses and hands back no data.
@@ -151,9 +154,6 @@ Public Class Testes
         Dim alunos As clAlunos = t.ListaAlunos_2_3_S_P_N("12", "", "P", Caminho())
         Assert.Equal("Não existem alunos matriculados no presente ano lectivo!", alunos.MSG)
         Assert.Empty(alunos.ListaAlunos)
-        Dim faltas As clFaltas = t.ListaFaltasAluno(102, Caminho(Profissional))
-        Assert.Equal("", faltas.MSG)
-        Assert.Equal("102|I", Texto(faltas.ListaFaltas, Function(f) {f.NUMERO, f.Falta}))
         Dim nenhuma As clFaltas = t.ListaFaltasAluno(999, Caminho())
         Assert.Equal("Não existem faltas para este aluno no presente ano lectivo!", nenhuma.MSG)
         Assert.Equal(999, nenhuma.Numero)
