@@ -243,7 +243,7 @@ Partial Public Class trunca042007
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
             Dim label As String = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             ' On failure the message is returned along with whatever establishments were already
-            ' collected. The school name and e-mail may still be empty.
+            ' collected. The school's code, name and e-mail may still be empty.
             Dim objeto3 As New clEstabelecimentos(label, Linhaestabelecimentos, ListaEsc)
             Return objeto3
         End Try

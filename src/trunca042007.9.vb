@@ -585,7 +585,7 @@ Partial Public Class trunca042007
             End If
             ' An empty error string marks a successful result.
             Dim str_erro As String = ""
-            ' The name and e-mail are copied into Escola only on success. A result built in the
+            ' The code, name and e-mail are copied into Escola only on success. A result built in the
             ' Catch keeps the empty strings from the constructor.
             Escola.Codigo_Escola = codigo_escola
             Escola.Nome_escola = nome_escola
