@@ -52,7 +52,7 @@ Namespace ADODB
 
     Public Class Connection
         ' The PostgreSQL database that stands for the whole SQL Server instance.
-        Public Const Base As String = "valretec"
+        Private Const Base As String = "valretec"
 
         Friend Npg As NpgsqlConnection
         Friend ReadOnly Abertos As New List(Of Recordset)
