@@ -90,7 +90,8 @@ INSERT INTO M_Turma VALUES (1, 2025, 'TP2'), (2, 2024, 'TP1');
 INSERT INTO T_Codigos_Postais VALUES (5, 'Guimarães');
 INSERT INTO D_ParentescoMISI VALUES (1, 'Mãe');
 INSERT INTO D_EncarregadoEducacao VALUES (1, 1, 'Rosa Alves', 'Rua da Feira, 5', '253000005', 5);
-INSERT INTO M_Matricula VALUES (1, 501, 1, 'B'), (2, 501, 1, 'B');
+-- FK_Aluno is the pupil's PK_IdentAluno, which differs from the process number 501.
+INSERT INTO M_Matricula VALUES (1, 1, 1, 'B'), (2, 1, 1, 'B');
 INSERT INTO C_Disciplina VALUES (1, 'FQ', 'Física e Química');
 INSERT INTO C_MatrizCurricular VALUES (1, 1);
 INSERT INTO C_DistribuicaoCurricular VALUES (1, 1, 2), (2, 1, 1);
@@ -104,4 +105,4 @@ INSERT INTO M_TempoTipoFalta VALUES (1, 1, 2), (2, 1, 1);
 SET search_path = miretecident;
 
 INSERT INTO I_IdentAluno (PK_IdentAluno, NumeroProcesso, NOME, SEXO, NASCIMENTO, BI, DATA_BI, ID_Codigo_Postal) VALUES
-    (501, 501, 'Luís Faria', 'M', '2008-05-20', 87654321, '2029-05-20', 5);
+    (1, 501, 'Luís Faria', 'M', '2008-05-20', 87654321, '2029-05-20', 5);

@@ -27,8 +27,8 @@ Partial Public Class trunca042007
         Dim strsql, ret As String
         Dim ano_lectivo As Int16
 
-        strConnString = "Provider=SQLOLEDB.1;Password=<password>;"
-        strConnString = strConnString & "Persist Security Info=True;User ID=utilizador_app;"
+        strConnString = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConnString = strConnString & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "utilizador_app") & ";"
         strConnString = strConnString & "Initial Catalog=Miretec;Data Source=" & VerificaServidor(caminho)
         Try
             cnn2.Open(strConnString)
@@ -80,6 +80,8 @@ Partial Public Class trunca042007
         Catch ex As Exception
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
             ret = "999999"
+        Finally
+            If cnn2.State = ObjectStateEnum.adStateOpen Then cnn2.Close()
         End Try
         NumeroTurmas_2_3_S_P_N = ret
     End Function
@@ -287,8 +289,9 @@ Partial Public Class trunca042007
             registo = New XmlTextWriter(My.Application.Info.DirectoryPath & "\Registo.xml", Nothing)
             registo.WriteStartDocument()
             registo.WriteStartElement("Registo")
-            registo.WriteElementString("Mensagem:", metodo & " - Data/Hora - " & Now)
+            registo.WriteElementString("Mensagem", metodo & " - Data/Hora - " & Now)
             registo.WriteEndElement()
+            registo.Close()
             Return False
         End Try
 
@@ -422,6 +425,9 @@ Partial Public Class trunca042007
 
         Catch ex As Exception
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
+        Finally
+            If objRs1.State = ObjectStateEnum.adStateOpen Then objRs1.Close()
+            If objRs.State = ObjectStateEnum.adStateOpen Then objRs.Close()
         End Try
     End Sub
 

@@ -137,6 +137,9 @@ Partial Public Class trunca042007
             cnn1.Execute(SQL, , 0)
         Catch ex As Exception
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
+        Finally
+            If RsNocturnoInsert.State = ObjectStateEnum.adStateOpen Then RsNocturnoInsert.Close()
+            If RsNocturno.State = ObjectStateEnum.adStateOpen Then RsNocturno.Close()
         End Try
     End Sub
 

@@ -251,6 +251,16 @@ Partial Public Class trunca042007
 
     End Function
 
+    ''' <summary>
+    ''' Reads p_Key_t of sql.ini's Configuracao section, or gives omissao when the file or the key
+    ''' is missing. The connection strings take their login (Utilizador) and Password from here.
+    ''' </summary>
+    Private Function VerificaCredencial(ByVal caminho As String, ByVal p_Key_t As String, ByVal omissao As String) As String
+        Dim p_Buffer_t As String = Space(255)
+        GetPrivateProfileString("Configuracao", p_Key_t, omissao, p_Buffer_t, 255, caminho & "\sql.ini")
+        Return Mid(Trim(p_Buffer_t), 1, Len(Trim(p_Buffer_t)) - 1)
+    End Function
+
 
 
 #End Region
@@ -283,8 +293,8 @@ Partial Public Class trunca042007
         RstObsDisc = New ADODB.Recordset
         AnosLect = New List(Of subclAlunosAnosLectivos)
         Dim Cliente As String
-        Cliente = "Provider=SQLOLEDB.1;Password=YOUR_PASSWORD;"
-        Cliente = Cliente & "Persist Security Info=True;User ID=Trunca;"
+        Cliente = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        Cliente = Cliente & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         Cliente = Cliente & "Initial Catalog=Miretec;Data Source=" & VerificaServidor(caminho)
         Try
             'Abre Escola/Base de Dados Miretec
@@ -340,7 +350,10 @@ Partial Public Class trunca042007
                     If CInt(RecTempAnosLectVer.Fields("AnoLectivo").Value) = AnoLectivoActivo Then
                         Activo = True
                     End If
-                    Dim subalALV As New subclAlunosAnosLectivos(Num, Numdesig, Desig, regime, Activo)
+                    RecTempAnosLect.Fields("AnoLectivo").Value = Numdesig
+                    RecTempAnosLect.Fields("Designacao").Value = Numdesig
+                    RecTempAnosLect.Update()
+                    Dim subalALV As New subclAlunosAnosLectivos(Numero, Numdesig, Desig, regime, Activo)
 
                     AnosLect.Add(subalALV)
                     RecTempAnosLectVer.MoveNext()
@@ -359,7 +372,7 @@ Partial Public Class trunca042007
 
 
             RecTempAnosLectVer.Open(smbdd, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
-            RecTempAnosLect.Open("select * from AnosLectivos_RegBio;", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
+            RecTempAnosLect.Open("select * from #AnosLectivos_RegBio;", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 
             If RecTempAnosLectVer.RecordCount > 0 Then
@@ -373,7 +386,10 @@ Partial Public Class trunca042007
                     regime = "N"
                     Activo = False
                     If CInt(RecTempAnosLectVer.Fields("AnoLectivo").Value) = AnoLectivoActivo Then Activo = True
-                    Dim subalALN As New subclAlunosAnosLectivos(Num, Numdesig, Desig, regime, Activo)
+                    RecTempAnosLect.Fields("AnoLectivo").Value = Numdesig
+                    RecTempAnosLect.Fields("Designacao").Value = Numdesig
+                    RecTempAnosLect.Update()
+                    Dim subalALN As New subclAlunosAnosLectivos(Numero, Numdesig, Desig, regime, Activo)
 
                     AnosLect.Add(subalALN)
 
@@ -403,6 +419,8 @@ Partial Public Class trunca042007
             MSG = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             Return New clAlunosAnosLectivos(MSG, Num, ListaDisc)
 
+        Finally
+            If cnn1.State = ObjectStateEnum.adStateOpen Then cnn1.Close()
         End Try
     End Function
 

@@ -72,8 +72,8 @@ Partial Public Class trunca042007
 
         Dim servidor_MiretecProf As String = VerificaServidorProfissional(caminho)
 
-        Dim cstring As String = "Provider=SQLOLEDB.1;Password=<password>;"
-        cstring += "Persist Security Info=True;User ID=Trunca;"
+        Dim cstring As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        cstring += "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         ' Miretec_Apendice is reached through three-part names in the queries below, so it must
         ' be on this same instance.
         cstring += "Initial Catalog=Miretec;Data Source=" + servidor_Miretec
@@ -1079,23 +1079,22 @@ Partial Public Class trunca042007
             '*********** caso não seja encontrado em MIRETEC ou NOCTURNO e esteja no profissional:
             If Not blnAluno_Tem_Matricula And servidor_MiretecProf <> "" Then
                 '*********** Ver aqui ambiente de profissional.
-                Dim cstringprof As String = "Provider=SQLOLEDB.1;Password=<password>;"
-                cstringprof += "Persist Security Info=True;User ID=Trunca;"
+                Dim cstringprof As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+                cstringprof += "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
                 cstringprof += "Initial Catalog=MiretecProfissional;Data Source=" + servidor_MiretecProf
                 ' objConn was closed above and is reopened here on another database. The queries
                 ' below therefore run on the professional server, not on Miretec.
                 objConn.Open(cstringprof)
-                ' When both names match, the linked-server setup is skipped. Otherwise the entry
-                ' is dropped and added again so sp_addlinkedserver does not meet an existing name.
-                ' sp_dropserver raises when no entry of that name exists, and that error ends in
-                ' the Catch.
+                ' When both names match, the linked-server setup is skipped. Otherwise an existing
+                ' entry is dropped and added again so sp_addlinkedserver does not meet an existing
+                ' name.
                 If servidor_Miretec <> servidor_MiretecProf Then
                     ' Each quote is doubled, so a name containing an apostrophe stays a single
                     ' T-SQL string literal.
                     Dim servidorProfSQL As String = Replace(servidor_MiretecProf, "'", "''")
-                    objConn.Execute("sp_dropserver '" & servidorProfSQL & "', 'droplogins'")
+                    objConn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & servidorProfSQL & "') EXEC sp_dropserver '" & servidorProfSQL & "', 'droplogins'")
                     objConn.Execute("sp_addlinkedserver '" & servidorProfSQL & "'")
-                    objConn.Execute("sp_addlinkedsrvlogin  '" & servidorProfSQL & "', 'false', 'trunca',  'trunca', '<password>'")
+                    objConn.Execute("sp_addlinkedsrvlogin  '" & servidorProfSQL & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
                 End If
                 ' The three-part names MiretecIdent.dbo and Miretec.dbo refer to databases
                 ' on the same instance as MiretecProfissional. Both must exist there for this
@@ -1136,7 +1135,7 @@ Partial Public Class trunca042007
                 strSQL += "INNER JOIN M_OfertaTurno ON M_LinhaMatricula.FK_OfertaTurno = M_OfertaTurno.PK_OfertaTurno) "
                 strSQL += "INNER JOIN M_OfertaCurricular ON M_OfertaTurno.FK_OfertaCurricular = M_OfertaCurricular.PK_OfertaCurricular) "
                 strSQL += "INNER JOIN M_Turma ON M_OfertaCurricular.FK_Turma = M_Turma.PK_Turma) ON MiretecIdent.dbo.I_IdentAluno.PK_IdentAluno = M_Matricula.FK_Aluno) "
-                strSQL += "LEFT JOIN Miretec.dbo.Escaloes_Alunos ON MiretecIdent.dbo.I_IdentAluno.NumeroProcesso = miretec.dbo.Escaloes_Alunos.Numero) "
+                strSQL += "LEFT JOIN Miretec.dbo.Escaloes_Alunos ON MiretecIdent.dbo.I_IdentAluno.NumeroProcesso = miretec.dbo.Escaloes_Alunos.Numero AND miretec.dbo.Escaloes_Alunos.AnoLectivo = M_Turma.AnoLectivo AND ISNULL(miretec.dbo.Escaloes_Alunos.Apagado, 0) = 0) "
                 strSQL += "INNER JOIN C_DistribuicaoCurricular ON M_OfertaCurricular.FK_DistribuicaoCurricular = C_DistribuicaoCurricular.PK_DistribuicaoCurricular) ON D_AnoLectivo.Ano = M_Turma.AnoLectivo) "
                 strSQL += "LEFT JOIN D_EncarregadoEducacao ON M_Matricula.EncarregadoEducacao = D_EncarregadoEducacao.PK_EncarregadoEducacao) "
                 strSQL += "LEFT JOIN D_ParentescoMISI ON D_EncarregadoEducacao.Tipo = D_ParentescoMISI.ID "
@@ -1316,6 +1315,8 @@ Partial Public Class trunca042007
             xMensagem = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             Dim m_ObjAluno As New clAluno(xMensagem, ObjEscola, ObjAluno)
             IdentAluno = m_ObjAluno
+        Finally
+            If objConn.State = ObjectStateEnum.adStateOpen Then objConn.Close()
         End Try
     End Function
 

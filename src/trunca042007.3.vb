@@ -32,26 +32,26 @@ Partial Public Class trunca042007
         Dim servidorP As String = VerificaServidorProfissional(caminho)
         Dim comando As String
         Dim cs As String = "Provider=SQLOLEDB.1;" & _
-                "Password=<password>;Persist Security Info=True;" & _
-                "User ID=Trunca;Initial Catalog=Miretec;Data Source=" & _
+                "Password=" & VerificaCredencial(caminho, "Password", "") & ";Persist Security Info=True;" & _
+                "User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";Initial Catalog=Miretec;Data Source=" & _
                 servidor
         Dim cs2 As String = "Provider=SQLOLEDB.1;" & _
-                "Password=<password>;Persist Security Info=True;" & _
-                "User ID=Trunca;Initial Catalog=MiretecProfissional;Data Source=" & _
+                "Password=" & VerificaCredencial(caminho, "Password", "") & ";Persist Security Info=True;" & _
+                "User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";Initial Catalog=MiretecProfissional;Data Source=" & _
                 servidorP
         Dim Linha As subclFalta
         Try
-            ' The same Connection object serves the vocational database first and is then reopened
-            ' on the general one.
-            conn.Open(cs2)
+            ' The same Connection object serves the vocational database first, when a vocational
+            ' server is set, and is then reopened on the general one.
+            If servidorP <> "" Then conn.Open(cs2)
             'verifica se aluno tem disciplinas profissionais
             If servidor <> servidorP And servidorP <> "" Then
                 ' Any existing linked-server entry and its logins are dropped before it is
                 ' re-added, so the add does not fail on a duplicate. Quotes are doubled so the
                 ' name stays one T-SQL string literal.
-                conn.Execute("sp_dropserver '" & Replace(servidorP, "'", "''") & "', 'droplogins'")
+                conn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(servidorP, "'", "''") & "') EXEC sp_dropserver '" & Replace(servidorP, "'", "''") & "', 'droplogins'")
                 conn.Execute("sp_addlinkedserver '" & Replace(servidorP, "'", "''") & "'")
-                conn.Execute("sp_addlinkedsrvlogin  '" & Replace(servidorP, "'", "''") & "', 'false', 'trunca',  'trunca', '<password>'")
+                conn.Execute("sp_addlinkedsrvlogin  '" & Replace(servidorP, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
             End If
 
             If servidorP <> "" Then
@@ -75,7 +75,7 @@ Partial Public Class trunca042007
                 comando = comando & "C_Disciplina.NomeExtenso as Disciplina, D_TipoFalta.Letra AS Falta FROM M_OfertaCurricular INNER JOIN "
                 comando = comando & "M_OfertaTurno ON M_OfertaCurricular.PK_OfertaCurricular = M_OfertaTurno.FK_OfertaCurricular INNER JOIN "
                 comando = comando & "M_Matricula INNER JOIN "
-                comando = comando & "MiretecIdent.dbo.I_IdentAluno ON M_Matricula.FK_Aluno = MiretecIdent.dbo.I_IdentAluno.NumeroProcesso INNER JOIN "
+                comando = comando & "MiretecIdent.dbo.I_IdentAluno ON M_Matricula.FK_Aluno = MiretecIdent.dbo.I_IdentAluno.PK_IdentAluno INNER JOIN "
                 comando = comando & "M_LinhaMatricula ON M_Matricula.PK_Matricula = M_LinhaMatricula.FK_Matricula ON "
                 comando = comando & "M_OfertaTurno.PK_OfertaTurno = M_LinhaMatricula.FK_OfertaTurno INNER JOIN "
                 comando = comando & "C_DistribuicaoCurricular ON M_OfertaCurricular.FK_DistribuicaoCurricular = C_DistribuicaoCurricular.PK_DistribuicaoCurricular INNER JOIN "
@@ -109,8 +109,12 @@ Partial Public Class trunca042007
                                 Periodo = 2
                             ElseIf CDate(reader.Fields("Data").Value) >= P3I And CDate(reader.Fields("Data").Value) <= P3F Then
                                 Periodo = 3
+                            Else
+                                Periodo = 0
                             End If
                             DataFt = CDate(reader.Fields("Data").Value)
+                        Else
+                            DataFt = Nothing
                         End If
 
                         Falta = reader.Fields("Falta").Value.ToString
@@ -125,7 +129,7 @@ Partial Public Class trunca042007
 
                 End If
             End If
-            conn.Close()
+            If servidorP <> "" Then conn.Close()
             conn.Open(cs)
             ' Only the first configServidor row is read. An empty table throws and ends in the
             ' Catch.
@@ -149,6 +153,8 @@ Partial Public Class trunca042007
                         Disciplina = reader.Fields("DisciplinaReduzido").Value.ToString
                         If IsDate(reader.Fields("Data").Value) Then
                             DataFt = CDate(reader.Fields("Data").Value)
+                        Else
+                            DataFt = Nothing
                         End If
                         Falta = reader.Fields("Falta").Value.ToString
                         Tempo = CInt(reader.Fields("Hora").Value)
@@ -176,6 +182,8 @@ Partial Public Class trunca042007
             Aluno = "Mensagem: " & e.Message & " Linha: " & e.StackTrace
             Dim temp As New clFaltas(Aluno, IdAluno, Lista)
             ListaFaltasAluno = temp
+        Finally
+            If conn.State = ObjectStateEnum.adStateOpen Then conn.Close()
         End Try
     End Function
 #End Region

@@ -121,12 +121,12 @@ Partial Public Class trunca042007
 
         Dim strConn As String
         ' Both connection strings use the same login; only Initial Catalog and Data Source differ.
-        strConn = "Provider=SQLOLEDB.1;Password=<password>;"
-        strConn = strConn + "Persist Security Info=True;User ID=Trunca;"
+        strConn = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConn = strConn + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         strConn = strConn + "Initial Catalog=Miretec;Data Source=" + SQLServidor_Ver
         Dim strConn_Prof As String
-        strConn_Prof = "Provider=SQLOLEDB.1;Password=<password>;"
-        strConn_Prof = strConn_Prof + "Persist Security Info=True;User ID=Trunca;"
+        strConn_Prof = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConn_Prof = strConn_Prof + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         strConn_Prof = strConn_Prof + "Initial Catalog=MiretecProfissional;Data Source=" + SQLServidorProfissional_Ver
         Dim AnoLectivo As Short
 
@@ -147,7 +147,7 @@ Partial Public Class trunca042007
                 linkedserver = linkedserver + "   EXEC sp_dropserver '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "', 'droplogins' "
                 linkedserver = linkedserver + "   END "
                 linkedserver = linkedserver + "EXEC sp_addlinkedserver '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "'"
-                linkedserver = linkedserver + "EXEC sp_addlinkedsrvlogin  '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "', 'false', 'trunca',  'trunca', '<password>'"
+                linkedserver = linkedserver + "EXEC sp_addlinkedsrvlogin  '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'"
                 DataBase.Execute(linkedserver)
             End If
 
@@ -521,11 +521,8 @@ Partial Public Class trunca042007
                         End Select
 
 
-                        ' This assignment always replaces the phone chosen in the Select with
-                        ' Matric_Ident.TelefoneEnc. So in this query the Telemovel_Mae,
-                        ' Telemovel_Pai and Telemovel picks never reach the student record. The
-                        ' c1_, Nocturno and local ENSPROF loops have no such line.
-                        TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
+                        ' Matric_Ident.TelefoneEnc stands in only when the Select found no phone.
+                        If TelefoneEnc = "" Then TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
 
                         pai = CType(Tabela.Fields("PAI").Value.ToString, String)
                         mae = CType(Tabela.Fields("MAE").Value.ToString, String)
@@ -1672,8 +1669,8 @@ Partial Public Class trunca042007
                 ' on MiretecProfissional there and reads identity data from that server's
                 ' MiretecIdent database through three-part names. Postal codes come from that
                 ' server's T_Codigos_Postais, not from Miretec_Apendice.
-                strConn_Prof = "Provider=SQLOLEDB.1;Password=<password>;"
-                strConn_Prof = strConn_Prof + "Persist Security Info=True;User ID=Trunca;"
+                strConn_Prof = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+                strConn_Prof = strConn_Prof + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
                 strConn_Prof = strConn_Prof + "Initial Catalog=MiretecProfissional;Data Source=" + SQLServidorProfissional_Ver
 
                 DataBase.Open(strConn_Prof)
@@ -1917,6 +1914,8 @@ Partial Public Class trunca042007
             Return Matriculas
 
 
+        Finally
+            If DataBase.State = ADODB.ObjectStateEnum.adStateOpen Then DataBase.Close()
         End Try
 
 

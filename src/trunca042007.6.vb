@@ -53,8 +53,8 @@ Partial Public Class trunca042007
         Observ2 = Nothing
         ListaNotas = New List(Of subclNotasFaltasD)
         Dim MatricIdent As String
-        cCaminho = "Provider=SQLOLEDB.1;Password=PASSWORD_PLACEHOLDER;"
-        cCaminho = cCaminho & "Persist Security Info=True;User ID=Trunca;"
+        cCaminho = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        cCaminho = cCaminho & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         cCaminho = cCaminho + "Initial Catalog=Miretec" & ";Data Source=" & VerificaServidor(caminho)
         Try
             Conexao.Open(cCaminho)
@@ -170,6 +170,7 @@ Partial Public Class trunca042007
                     ' CurriculosSec, "N" uses CurriculosN1 and turns on the exam and CIF
                     ' handling through imtrunca, and anything else uses Curriculo. All three
                     ' queries keep the subjects in curriculum order.
+                    imtrunca = False
                     Select Case Left(ID_Curso, 1)
                         Case "C"
                             strSQL = "SELECT Matric.*, Disciplinas.ID_Discip, Disciplinas.NomeCompleto, Disciplinas.NomeReduzido, Disciplinas.Abrev1, Grupos.ID_Grupo, CurriculosSec.ProvaGlobal, CurriculosSec.Ordem, CurriculosSec.Terminal, CurriculosSec.Ano, Grupos.Grelha "
@@ -424,6 +425,8 @@ Partial Public Class trunca042007
                             Else
                                 If AuxTriinicial = True Then
                                     Observ2 = "Transita"
+                                Else
+                                    Observ2 = Nothing
                                 End If
                                 cNotas_PG_2 = rsCurso.Fields("Nota_CE_2").Value.ToString
                                 If String.IsNullOrEmpty(cNotas_PG_2) = False Then
@@ -583,6 +586,8 @@ Partial Public Class trunca042007
             Observ = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
             Return Resultado
+        Finally
+            If Conexao.State = ObjectStateEnum.adStateOpen Then Conexao.Close()
         End Try
     End Function
 

@@ -50,8 +50,8 @@ Partial Public Class trunca042007
         RegimeTurma = Nothing
         linha = Nothing
         matricula = Nothing
-        strSql = "Provider=SQLOLEDB.1;Password=<password>;"
-        strSql = strSql + "Persist Security Info=True;User ID=Trunca;"
+        strSql = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strSql = strSql + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         strSql = strSql + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
         Try
             oConn.Open(strSql)
@@ -91,7 +91,7 @@ Partial Public Class trunca042007
                 strSql3 += "INNER JOIN Curriculo ON Matric.ID_Curriculo = Curriculo.ID_Curriculo "
                 strSql3 += "INNER JOIN Disciplinas ON Disciplinas.ID_Discip = Curriculo.ID_Discip "
                 ' Enrolments with no class are still returned; their Turmas columns are then
-                ' DBNull.
+                ' DBNull, read below as 0, False or "".
                 strSql3 += "LEFT OUTER JOIN Turmas ON Matric_Ident.ID_Turma = Turmas.ID_Turma "
                 ' A zero or negative number returns "Aluno Inexistente!" without running the
                 ' enrolment query.
@@ -110,12 +110,13 @@ Partial Public Class trunca042007
                         numero_aluno1 = drNF.Fields("Numero").Value
                         nome_curso = drNF.Fields("ID_Curso").Value
                         ID_matrica = drNF.Fields("ID_Matric").Value
-                        usaFaltas = drNF.Fields("UsaFaltas").Value
-                        turma = drNF.Fields("Id_Turma").Value
-                        ano = drNF.Fields("Ano").Value
-                        RegimeTurma = drNF.Fields("Turma").Value
+                        usaFaltas = IIf(IsDBNull(drNF.Fields("UsaFaltas").Value), False, drNF.Fields("UsaFaltas").Value)
+                        turma = IIf(IsDBNull(drNF.Fields("Id_Turma").Value), 0, drNF.Fields("Id_Turma").Value)
+                        ano = IIf(IsDBNull(drNF.Fields("Ano").Value), 0, drNF.Fields("Ano").Value)
+                        RegimeTurma = drNF.Fields("Turma").Value.ToString
                         Dim transita As Boolean = False
                         transita = drNF.Fields("Transita").Value
+                        nota = Nothing
                         If String.IsNullOrEmpty(drNF.Fields("Nota_3").Value.ToString) = False Then
                             nota = drNF.Fields("NotaFinal").Value
                         End If
@@ -123,9 +124,9 @@ Partial Public Class trunca042007
                         disciplina = drNF.Fields("Disciplina").Value
                         ordem = drNF.Fields("Ordem").Value
                         situacao = drNF.Fields("ID_Situacao").Value.ToString
-                        consultaWeb = drNF.Fields("ConsultaWeb1").Value
-                        consultaWeb2 = drNF.Fields("ConsultaWeb2").Value
-                        consultaWeb3 = drNF.Fields("ConsultaWeb3").Value
+                        consultaWeb = IIf(IsDBNull(drNF.Fields("ConsultaWeb1").Value), False, drNF.Fields("ConsultaWeb1").Value)
+                        consultaWeb2 = IIf(IsDBNull(drNF.Fields("ConsultaWeb2").Value), False, drNF.Fields("ConsultaWeb2").Value)
+                        consultaWeb3 = IIf(IsDBNull(drNF.Fields("ConsultaWeb3").Value), False, drNF.Fields("ConsultaWeb3").Value)
                         Select Case ano
                             Case 6
                                 grupoDisciplina = "2"
@@ -166,6 +167,8 @@ Partial Public Class trunca042007
             ' The message and stack trace go both to the XML log and into the returned object.
             Gera_Xml2("Mensagem: " + ex.Message() + " Linha: " + ex.StackTrace, caminho)
             Return New clNotasFaltasV("Mensagem: " + ex.Message() + " Linha: " + ex.StackTrace, objEscola, listaNotas)
+        Finally
+            If oConn.State = ObjectStateEnum.adStateOpen Then oConn.Close()
         End Try
     End Function
 
@@ -205,8 +208,8 @@ Partial Public Class trunca042007
         listNotasFaltas = New List(Of subclNotasFaltasN)
         Dim strSql4 As String
         Dim strSql As String
-        strSql = "Provider=SQLOLEDB.1;Password=<password>;"
-        strSql = strSql + "Persist Security Info=True;User ID=Trunca;"
+        strSql = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strSql = strSql + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         strSql = strSql + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
         Try
             oConn.Open(strSql)
@@ -235,10 +238,10 @@ Partial Public Class trunca042007
                 ' total_faltas_alunoNocturno must run first, on this same connection. The query
                 ' below reads #TotaisFaltas, a session temporary table, so a second connection
                 ' would not see it.
-                total_faltas_alunoNocturno(numero_aluno1, ano_lectivoNovo, oConn, caminho)
+                total_faltas_alunoNocturno(Numero, ano_lectivoNovo, oConn, caminho)
                 strSql4 = "SELECT #TotaisFaltas.N_Aluno, #TotaisFaltas.ID_Disciplina, Sum(#TotaisFaltas.Falta_I) AS Falta_I, sum(#TotaisFaltas.Falta_J) AS Falta_J FROM #TotaisFaltas " + _
                             "WHERE (((#TotaisFaltas.Ano_Lectivo)=" + CStr(ano_lectivoNovo) + ")) "
-                strSql4 = strSql4 + "GROUP BY #TotaisFaltas.N_Aluno, #TotaisFaltas.ID_Disciplina HAVING (((#TotaisFaltas.N_Aluno)=" + Trim(CStr(numero_aluno1)) + "))"
+                strSql4 = strSql4 + "GROUP BY #TotaisFaltas.N_Aluno, #TotaisFaltas.ID_Disciplina HAVING (((#TotaisFaltas.N_Aluno)=" + Trim(CStr(Numero)) + "))"
                 ' A client-side cursor lets the loop call MoveFirst and Find once per row and
                 ' makes RecordCount exact.
                 drTotFalta.CursorLocation = CursorLocationEnum.adUseClient
@@ -251,7 +254,7 @@ Partial Public Class trunca042007
                 strSql4 += "Nocturno_Turmas ON Nocturno.ID_Turma = Nocturno_Turmas.ID_Turma "
                 ' Rows come out ordered by curriculum order, then unit, and the list keeps that
                 ' order.
-                strSql4 += "WHERE (Nocturno.Numero)=" + Trim(CStr(Numero)) + "  AND (Nocturno.AnoLectivo = " + CStr(ano_lectivoNovo) + ") AND ((NOT Nocturno.ID_Situacao IS NULL) or (Nocturno.ID_Situacao<>'')) "
+                strSql4 += "WHERE (Nocturno.Numero)=" + Trim(CStr(Numero)) + "  AND (Nocturno.AnoLectivo = " + CStr(ano_lectivoNovo) + ") AND ((NOT Nocturno.ID_Situacao IS NULL) and (Nocturno.ID_Situacao<>'')) "
                 strSql4 += "ORDER BY CURRICULOSNOC.Ordem, Nocturno.Unidade;"
                 drMT_Al.Open(strSql4, oConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
@@ -268,6 +271,8 @@ Partial Public Class trunca042007
                     consultaWeb3 = drMT_Al.Fields("ConsultaWeb3").Value
                     If IsDate(drMT_Al.Fields("DataSituacao").Value) Then
                         data_situacao1 = drMT_Al.Fields("DataSituacao").Value
+                    Else
+                        data_situacao1 = Nothing
                     End If
 
                     Falta_I = 0
@@ -278,7 +283,7 @@ Partial Public Class trunca042007
                         drTotFalta.MoveFirst()
                         ' The subject id is compared as quoted text against ID_Disciplina in the
                         ' totals.
-                        drTotFalta.Find("ID_Disciplina='" + CStr(drMT_Al.Fields("CURRICULOSNOC.ID_Discip").Value) + "'", 0, SearchDirectionEnum.adSearchForward)
+                        drTotFalta.Find("ID_Disciplina='" + CStr(drMT_Al.Fields("ID_Discip").Value) + "'", 0, SearchDirectionEnum.adSearchForward)
                     End If
 
                     If Not drTotFalta.EOF Then
@@ -315,6 +320,8 @@ Partial Public Class trunca042007
         Catch ex As Exception
             Gera_Xml2("Mensagem: " + ex.Message() + " Linha: " + ex.StackTrace, caminho)
             Return New clNotasFaltasN("Mensagem: " + ex.Message() + " Linha: " + ex.StackTrace, objEscola1, notaFaltas)
+        Finally
+            If oConn.State = ObjectStateEnum.adStateOpen Then oConn.Close()
         End Try
     End Function
 End Class

@@ -170,8 +170,8 @@ Partial Public Class trunca042007
         ListaEsc = New List(Of subclEstabelecimentos)
 
         Dim servidor1 As String = VerificaServidor(caminho)
-        Dim Stringligacao As String = "Provider=SQLOLEDB.1;Password=YOUR_PASSWORD;"
-        Stringligacao = Stringligacao & "Persist Security Info=True;User ID=Trunca;"
+        Dim Stringligacao As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        Stringligacao = Stringligacao & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         Stringligacao = Stringligacao & "Initial Catalog=Miretec;Data Source=" & servidor1
 
         Dim SQLCurrSec As String
@@ -246,6 +246,8 @@ Partial Public Class trunca042007
             ' collected. The school's code, name and e-mail may still be empty.
             Dim objeto3 As New clEstabelecimentos(label, Linhaestabelecimentos, ListaEsc)
             Return objeto3
+        Finally
+            If CNN.State = ADODB.ObjectStateEnum.adStateOpen Then CNN.Close()
         End Try
 
     End Function

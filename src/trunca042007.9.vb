@@ -22,11 +22,11 @@ Partial Public Class trunca042007
         Dim ima As String = VerificaServidor(caminho)
         Dim servidorprofissional As String = VerificaServidorProfissional(caminho)
         Dim cmd As String
-        Dim str_cn As String = "Provider=SQLOLEDB.1;Password=<db-password>;"
-        str_cn = str_cn & "Persist Security Info=True;User ID=Trunca;"
+        Dim str_cn As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        str_cn = str_cn & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         str_cn = str_cn & "Initial Catalog=Miretec;Data Source=" & ima
-        Dim str_cn_prof As String = "Provider=SQLOLEDB.1;Password=<db-password>;"
-        str_cn_prof = str_cn_prof & "Persist Security Info=True;User ID=Trunca;"
+        Dim str_cn_prof As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        str_cn_prof = str_cn_prof & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         str_cn_prof = str_cn_prof & "Initial Catalog=MiretecProfissional;Data Source=" & servidorprofissional
         Try
             Conn.Open(str_cn)
@@ -506,26 +506,27 @@ Partial Public Class trunca042007
                         cmd_ = cmd_ & "   EXEC sp_dropserver '" & Replace(servidorprofissional, "'", "''") & "', 'droplogins' "
                         cmd_ = cmd_ & "   END "
                         cmd_ = cmd_ & "EXEC sp_addlinkedserver '" & Replace(servidorprofissional, "'", "''") & "'"
-                        cmd_ = cmd_ & "EXEC sp_addlinkedsrvlogin  '" & Replace(servidorprofissional, "'", "''") & "', 'false', 'trunca',  'trunca', '<db-password>'"
+                        cmd_ = cmd_ & "EXEC sp_addlinkedsrvlogin  '" & Replace(servidorprofissional, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'"
                         Conn.Execute(cmd_)
                     End If
 
                     ' From here on, Conn points at the professional database. Every later query in
                     ' this branch runs there, not on the main catalog.
                     Conn.Close()
-                    str_cn_prof = "Provider=SQLOLEDB.1;Password=<db-password>;"
-                    str_cn_prof = str_cn_prof & "Persist Security Info=True;User ID=Trunca;"
+                    str_cn_prof = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+                    str_cn_prof = str_cn_prof & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
                     str_cn_prof = str_cn_prof & "Initial Catalog=MiretecProfissional;Data Source=" & servidorprofissional
                     Conn.Open(str_cn_prof)
                     str_rs = "SELECT C_DistribuicaoCurricular.Ano AS Ano, M_Turma.Designacao AS Turma "
                     str_rs = str_rs & "FROM (M_OfertaCurricular INNER JOIN (M_Turma INNER JOIN D_AnoLectivo ON M_Turma.AnoLectivo = D_AnoLectivo.Ano) ON M_OfertaCurricular.FK_Turma = M_Turma.PK_Turma) INNER JOIN C_DistribuicaoCurricular ON M_OfertaCurricular.FK_DistribuicaoCurricular = C_DistribuicaoCurricular.PK_DistribuicaoCurricular "
                     str_rs = str_rs & "GROUP BY C_DistribuicaoCurricular.Ano, M_Turma.Designacao, D_AnoLectivo.Activo "
-                    ' ano is used as given here. A Nothing ano compares equal to "", so it applies
-                    ' no year filter.
+                    ' ano is shifted down by 9 to match C_DistribuicaoCurricular.Ano, as the results
+                    ' report it shifted up: "10" is sent as "1". A Nothing ano compares equal to "",
+                    ' so it applies no year filter.
                     If ano <> "" And turma <> "" And ano <> "0" Then
-                        str_rs = str_rs & "Having D_AnoLectivo.Activo=1 AND C_DistribuicaoCurricular.Ano = '" & Replace(ano, "'", "''") & "'  AND M_Turma.Designacao = '" & Replace(turma, "'", "''") & "' "
+                        str_rs = str_rs & "Having D_AnoLectivo.Activo=1 AND C_DistribuicaoCurricular.Ano = '" & CType(CInt(ano) - 9, String) & "'  AND M_Turma.Designacao = '" & Replace(turma, "'", "''") & "' "
                     ElseIf ano <> "" And ano <> "0" Then
-                        str_rs = str_rs & "Having D_AnoLectivo.Activo=1 AND C_DistribuicaoCurricular.Ano = '" & Replace(ano, "'", "''") & "' "
+                        str_rs = str_rs & "Having D_AnoLectivo.Activo=1 AND C_DistribuicaoCurricular.Ano = '" & CType(CInt(ano) - 9, String) & "' "
                     ElseIf turma <> "" Then 'Ano vazio e turma preenchidos
                         str_rs = str_rs & "Having D_AnoLectivo.Activo=1 AND M_Turma.Designacao = '" & Replace(turma, "'", "''") & "' "
                     Else
@@ -600,6 +601,8 @@ Partial Public Class trunca042007
             Dim str_erro As String = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             Dim objTurmas As New clTurmas(str_erro, Escola, lista_Turmas)
             Return objTurmas
+        Finally
+            If Conn.State = ObjectStateEnum.adStateOpen Then Conn.Close()
         End Try
     End Function
 

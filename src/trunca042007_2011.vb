@@ -40,12 +40,12 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Servidor = VerificaServidor(caminho)
         Dim Servidor_Profissional As String = VerificaServidorProfissional(caminho)
         Dim connectionString As String
-        connectionString = "Provider=SQLOLEDB.1;Password=<password>;"
-        connectionString = connectionString & "Persist Security Info=True;User ID=Trunca;"
+        connectionString = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        connectionString = connectionString & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         connectionString = connectionString & "Initial Catalog=Miretec;Data Source=" & Servidor
         Dim connectionStringProfissional As String
-        connectionStringProfissional = "Provider=SQLOLEDB.1;Password=<password>;"
-        connectionStringProfissional = connectionStringProfissional & "Persist Security Info=True;User ID=Trunca;"
+        connectionStringProfissional = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        connectionStringProfissional = connectionStringProfissional & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         connectionStringProfissional = connectionStringProfissional & "Initial Catalog=MiretecProfissional;Data Source=" &  _
         Servidor_Profissional
         CNN2.Open(connectionString)
@@ -54,9 +54,9 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         ' sp_addlinkedserver fails when the name is already registered. The entry is only made
         ' when the vocational server is set and differs from the main one.
         If Servidor <> Servidor_Profissional And ((Servidor_Profissional <> "")) Then
-            CNN2.Execute(("sp_dropserver '" & (Replace(Servidor_Profissional, "'", "''") & "', 'droplogins'")))
+            CNN2.Execute(("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(Servidor_Profissional, "'", "''") & "') EXEC sp_dropserver '" & (Replace(Servidor_Profissional, "'", "''") & "', 'droplogins'")))
             CNN2.Execute(("sp_addlinkedserver '" & (Replace(Servidor_Profissional, "'", "''") & "'")))
-            CNN2.Execute("sp_addlinkedsrvlogin  '" & Replace(Servidor_Profissional, "'", "''") & "', 'false', 'trunca',  'trunca', '<password>'")
+            CNN2.Execute("sp_addlinkedsrvlogin  '" & Replace(Servidor_Profissional, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
         End If
         Try
 
@@ -126,7 +126,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                     Nome_Disciplinatemp = rs.Fields("Disciplina").Value.ToString
                     SitaMatriculatemp = rs.Fields("SitMatricula").Value.ToString
                     CargaHoraria = rs.Fields("CargaHoraria").Value
-                    ClassFinal = rs.Fields("ClassificacaoFinal").Value
+                    ClassFinal = IIf(IsDBNull(rs.Fields("ClassificacaoFinal").Value), 0, rs.Fields("ClassificacaoFinal").Value)
                     FTItemp = CalculaFaltasProf(Numero, rs.Fields("FK_Disciplina").Value, "I", CNN2)
                     FTJtemp = CalculaFaltasProf(Numero, rs.Fields("FK_Disciplina").Value, "J", CNN2)
                     Listasubac = ListaNotasModulos(Numero, rs.Fields("FK_Disciplina").Value, CNN2, caminho)
@@ -152,7 +152,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
 
                 rs3 = New ADODB.Recordset
                 CNN2.Open(connectionString)
-                total_faltas_alunoNocturno(Disciplinatemp, Ano_Lectivo, CNN2, caminho)
+                total_faltas_alunoNocturno(Numero, Ano_Lectivo, CNN2, caminho)
 
                 ' #TotaisFaltas is a session-scoped temp table, so this query only resolves on the
                 ' same open CNN2 session.
@@ -161,7 +161,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 "WHERE (((#TotaisFaltas.Ano_Lectivo)=" & Ano_Lectivo & ")) "
 
                 sql &= "GROUP BY #TotaisFaltas.N_Aluno, #TotaisFaltas.ID_Disciplina " & _
-                "HAVING (((#TotaisFaltas.N_Aluno)=" & Trim(Disciplinatemp) & "))"
+                "HAVING (((#TotaisFaltas.N_Aluno)=" & Trim(Numero) & "))"
                 ' A client-side cursor gives a real RecordCount and supports MoveFirst and Find,
                 ' which the subject loop below relies on.
                 rs3.CursorLocation = ADODB.CursorLocationEnum.adUseClient
@@ -169,7 +169,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
 
                 sql = "SELECT Nocturno.Numero, Nocturno.Turma, " & _
                 "CURRICULOSNOC.ID_Discip, CURRICULOSNOC.Ordem, Disciplinas.NomeCompleto,  Nocturno.ID_Situacao, case when " & _
-                "NocturnoIdent.AnoLectivo1 = 2011 then 10 else case when NocturnoIdent.AnoLectivo2=2011 then 11 else 12 end end as Ano," & _
+                "NocturnoIdent.AnoLectivo1 = " & Ano_Lectivo & " then 10 else case when NocturnoIdent.AnoLectivo2=" & Ano_Lectivo & " then 11 else 12 end end as Ano," & _
                 "NocturnoConcl.media as NotaFinal " & _
                 "FROM Disciplinas INNER JOIN CURRICULOSNOC " & _
                 "ON Disciplinas.ID_Discip = CURRICULOSNOC.ID_Discip " & _
@@ -180,7 +180,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
 
                 sql &= "WHERE (Nocturno.Numero)=" & Trim(Numero) & "  AND "
                 ' isnumeric(...) = 0 keeps only rows whose situation code is not numeric.
-                sql &= "(Nocturno.AnoLectivo = " & Ano_Lectivo & ") AND ((NOT Nocturno.ID_Situacao IS NULL) or (Nocturno.ID_Situacao<>'')) AND  isnumeric(Nocturno.ID_Situacao)=0 "
+                sql &= "(Nocturno.AnoLectivo = " & Ano_Lectivo & ") AND ((NOT Nocturno.ID_Situacao IS NULL) and (Nocturno.ID_Situacao<>'')) AND  isnumeric(Nocturno.ID_Situacao)=0 "
                 sql &= "group By Nocturno.Numero, Nocturno.Turma,CURRICULOSNOC.ID_Discip, CURRICULOSNOC.Ordem, Disciplinas.NomeCompleto, Nocturno.ID_Situacao, " & _
                 "NocturnoIdent.AnoLectivo1, NocturnoIdent.AnoLectivo2, NocturnoIdent.AnoLectivo3, NocturnoConcl.media "
                 sql &= "ORDER BY NomeCompleto;"
@@ -193,6 +193,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                     Ordemtemp = rs.Fields("Ordem").Value
                     Nome_Disciplinatemp = rs.Fields("NomeCompleto").Value.ToString
                     SitaMatriculatemp = rs.Fields("ID_Situacao").Value.ToString
+                    ClassFinal = 0
                     If Not String.IsNullOrEmpty(rs.Fields("NotaFinal").Value.ToString) Then
                         ClassFinal = rs.Fields("NotaFinal").Value
                     End If
@@ -202,13 +203,15 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                     ' Find searches forward from the current row, so each lookup rewinds first.
                     ' The RecordCount guard is there because MoveFirst on an empty recordset
                     ' raises an error.
+                    FTItemp = 0
+                    FTJtemp = 0
                     If rs3.RecordCount > 0 Then
                         rs3.MoveFirst()
-                        rs3.Find("ID_Disciplina='" & rs.Fields("CURRICULOSNOC.ID_Discip").Value & "'")
+                        rs3.Find("ID_Disciplina='" & rs.Fields("ID_Discip").Value & "'")
                     End If
 
-                    ' When Find has no match, rs3 is left at EOF and the absence counts are not
-                    ' read for this subject.
+                    ' When Find has no match, rs3 is left at EOF and the absence counts stay 0 for
+                    ' this subject.
                     If Not rs3.EOF Then
                         FTItemp = rs3.Fields("Falta_I").Value
                         FTJtemp = rs3.Fields("Falta_J").Value
@@ -255,6 +258,8 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
             mensagem = ("Mensagem: " + (ex.Message + (" Linha: " + ex.StackTrace)))
             ListaNFP = New clNotasFaltasP(mensagem, Escola, listasubNFP)
             Return ListaNFP
+        Finally
+            If CNN2.State = ADODB.ObjectStateEnum.adStateOpen Then CNN2.Close()
         End Try
 
     End Function
@@ -273,7 +278,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         "C_Disciplina.NomeExtenso as Disciplina, D_TipoFalta.Letra AS Falta FROM M_OfertaCurricular INNER JOIN " & _
         "M_OfertaTurno ON M_OfertaCurricular.PK_OfertaCurricular = M_OfertaTurno.FK_OfertaCurricular INNER JOIN " & _
         "M_Matricula INNER JOIN " & _
-        "MiretecIdent.dbo.I_IdentAluno ON M_Matricula.FK_Aluno = MiretecIdent.dbo.I_IdentAluno.NumeroProcesso INNER JOIN " & _
+        "MiretecIdent.dbo.I_IdentAluno ON M_Matricula.FK_Aluno = MiretecIdent.dbo.I_IdentAluno.PK_IdentAluno INNER JOIN " & _
         "M_LinhaMatricula ON M_Matricula.PK_Matricula = M_LinhaMatricula.FK_Matricula ON " & _
         "M_OfertaTurno.PK_OfertaTurno = M_LinhaMatricula.FK_OfertaTurno INNER JOIN " & _
         "C_DistribuicaoCurricular ON M_OfertaCurricular.FK_DistribuicaoCurricular = C_DistribuicaoCurricular.PK_DistribuicaoCurricular INNER JOIN " & _

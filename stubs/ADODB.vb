@@ -50,6 +50,11 @@ Namespace ADODB
         adAffectAll = 3
     End Enum
 
+    Public Enum ObjectStateEnum
+        adStateClosed = 0
+        adStateOpen = 1
+    End Enum
+
     Public Class Connection
         ' The PostgreSQL database that stands for the whole SQL Server instance.
         Private Const Base As String = "valretec"
@@ -58,6 +63,12 @@ Namespace ADODB
         Friend ReadOnly Abertos As New List(Of Recordset)
 
         Public Property CursorLocation As CursorLocationEnum = CursorLocationEnum.adUseServer
+
+        Public ReadOnly Property State As ObjectStateEnum
+            Get
+                Return If(Npg Is Nothing, ObjectStateEnum.adStateClosed, ObjectStateEnum.adStateOpen)
+            End Get
+        End Property
 
         ' Data Source is the host (empty is this machine), Initial Catalog the schema that
         ' unqualified names resolve to; User ID and Password are handed on.
@@ -154,6 +165,12 @@ Namespace ADODB
             Get
                 VerificarAberto()
                 Return _fields
+            End Get
+        End Property
+
+        Public ReadOnly Property State As ObjectStateEnum
+            Get
+                Return If(_fields Is Nothing, ObjectStateEnum.adStateClosed, ObjectStateEnum.adStateOpen)
             End Get
         End Property
 

@@ -63,7 +63,7 @@ Public Class Testes
     <InlineData("11", "", "P", False, "11|P1")>
     <InlineData("", "P1", "P", False, "11|P1")>
     <InlineData("", "", "P", True, "11|TP2")>
-    <InlineData("2", "TP2", "P", True, "11|TP2")>
+    <InlineData("11", "TP2", "P", True, "11|TP2")>
     Public Sub ListaTurmas_FiltrosEServidorProfissional(ByVal ano As String, ByVal turma As String, ByVal regime As String, ByVal comIni As Boolean, ByVal esperado As String)
         Dim r As clTurmas = t.ListaTurmas_2_3_S_P_N(ano, turma, If(comIni, Caminho(Profissional), Caminho()), regime)
         Assert.Equal("", r.MSG)
@@ -77,7 +77,7 @@ Public Class Testes
         Assert.Equal("", r.MSG)
         Assert.Equal("        10|A|101;        10|A|102;        11|B|103;         5|A|201;0|Grupo A - Sala 1|202", Texto(r.ListaAlunos, Function(a) {a.Ano, a.Turma, a.NUMERO}))
         Dim ana As subclAluno = r.ListaAlunos(0)
-        Assert.Equal("401234|Ana Sousa|12345678|4700045|Braga|M|253000009|4700045|Braga|A|True|False|False",
+        Assert.Equal("401234|Ana Sousa|12345678|4700045|Braga|M|910000011|4700045|Braga|A|True|False|False",
                      String.Join("|", ana.ID_Estabelecimento, ana.NOME, ana.BI, ana.ID_Codigo_Postal, ana.Localidade, ana.EncEdu, ana.TelefoneEnc,
                                  ana.ID_Codigo_Postal_Enc, ana.LocalidadeEnc, ana.Escalao_Ase, ana.Id_AusentarLivre, ana.Id_AusentarAlmoco, ana.Id_AusentarUltimo))
         Dim bruno As subclAluno = r.ListaAlunos(1)
@@ -147,6 +147,35 @@ Public Class Testes
         Dim ignorado As clEstabelecimentos = t.ListaEstabelecimentos(Caminho("Servidor=/nao/existe", "usawingasql=False"))
         Assert.Equal("", ignorado.MSG)
         Assert.Equal(3, ignorado.ListaEstabelecimentos.Count)
+        Dim outroLogin As clEstabelecimentos = t.ListaEstabelecimentos(Caminho("Utilizador=ninguem"))
+        Assert.StartsWith("Mensagem: ", outroLogin.MSG)
+    End Sub
+
+    ' The server sessions of the login Trunca still open once the pools have let go of the idle ones.
+    Private Shared Function LigacoesAbertas() As Long
+        Npgsql.NpgsqlConnection.ClearAllPools()
+        Using ligacao As New Npgsql.NpgsqlConnection("Host=localhost;Username=Trunca;Database=valretec;Pooling=false")
+            ligacao.Open()
+            Using comando As New Npgsql.NpgsqlCommand("SELECT count(*) FROM pg_stat_activity WHERE usename = 'Trunca' AND pid <> pg_backend_pid()", ligacao)
+                For tentativa As Integer = 1 To 20
+                    Dim abertas As Long = CLng(comando.ExecuteScalar())
+                    If abertas = 0 OrElse tentativa = 20 Then Return abertas
+                    Threading.Thread.Sleep(100)
+                Next
+            End Using
+        End Using
+        Return -1
+    End Function
+
+    <Fact>
+    Public Sub Ligacao_FechadaNoFimDeCadaChamadaComOuSemErro()
+        Dim antes As Long = LigacoesAbertas()
+        t.ListaEstabelecimentos(Caminho())
+        t.ListaTurmas_2_3_S_P_N("", "", Caminho(), "R")
+        t.ListaTurmas_2_3_S_P_N("1x", "", Caminho(), "R")
+        t.ListaFaltasAluno(101, Caminho())
+        t.ListaFaltasAluno(501, Caminho(Profissional))
+        Assert.Equal(antes, LigacoesAbertas())
     End Sub
 
     <Fact>
