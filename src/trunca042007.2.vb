@@ -1092,9 +1092,11 @@ Partial Public Class trunca042007
                     ' Each quote is doubled, so a name containing an apostrophe stays a single
                     ' T-SQL string literal.
                     Dim servidorProfSQL As String = Replace(servidor_MiretecProf, "'", "''")
-                    objConn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & servidorProfSQL & "') EXEC sp_dropserver '" & servidorProfSQL & "', 'droplogins'")
-                    objConn.Execute("sp_addlinkedserver '" & servidorProfSQL & "'")
-                    objConn.Execute("sp_addlinkedsrvlogin  '" & servidorProfSQL & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+                    SyncLock GetType(trunca042007)
+                        objConn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & servidorProfSQL & "') EXEC sp_dropserver '" & servidorProfSQL & "', 'droplogins'")
+                        objConn.Execute("sp_addlinkedserver '" & servidorProfSQL & "'")
+                        objConn.Execute("sp_addlinkedsrvlogin  '" & servidorProfSQL & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+                    End SyncLock
                 End If
                 ' The three-part names MiretecIdent.dbo and Miretec.dbo refer to databases
                 ' on the same instance as MiretecProfissional. Both must exist there for this

@@ -47,11 +47,13 @@ Partial Public Class trunca042007
             'verifica se aluno tem disciplinas profissionais
             If servidor <> servidorP And servidorP <> "" Then
                 ' Any existing linked-server entry and its logins are dropped before it is
-                ' re-added, so the add does not fail on a duplicate. Quotes are doubled so the
-                ' name stays one T-SQL string literal.
-                conn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(servidorP, "'", "''") & "') EXEC sp_dropserver '" & Replace(servidorP, "'", "''") & "', 'droplogins'")
-                conn.Execute("sp_addlinkedserver '" & Replace(servidorP, "'", "''") & "'")
-                conn.Execute("sp_addlinkedsrvlogin  '" & Replace(servidorP, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+                ' re-added, so the add does not fail on a duplicate, one call at a time. Quotes
+                ' are doubled so the name stays one T-SQL string literal.
+                SyncLock GetType(trunca042007)
+                    conn.Execute("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(servidorP, "'", "''") & "') EXEC sp_dropserver '" & Replace(servidorP, "'", "''") & "', 'droplogins'")
+                    conn.Execute("sp_addlinkedserver '" & Replace(servidorP, "'", "''") & "'")
+                    conn.Execute("sp_addlinkedsrvlogin  '" & Replace(servidorP, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+                End SyncLock
             End If
 
             If servidorP <> "" Then

@@ -136,8 +136,8 @@ Partial Public Class trunca042007
 
             ' This runs on the main server before any query, when the professional server is
             ' separate and named. An existing linked server of that name is dropped with its
-            ' logins, added again, and the local login trunca is mapped to the remote login
-            ' trunca. server_id 0 is the local server itself, so that entry is never dropped.
+            ' logins, added again, and the local login is mapped to the remote login of the same
+            ' name. server_id 0 is the local server itself, so that entry is never dropped.
             ' Single quotes in the name are doubled to keep it inside the T-SQL literals.
             If (SQLServidor_Ver <> SQLServidorProfissional_Ver) And (SQLServidorProfissional_Ver <> "") Then
 
@@ -148,7 +148,9 @@ Partial Public Class trunca042007
                 linkedserver = linkedserver + "   END "
                 linkedserver = linkedserver + "EXEC sp_addlinkedserver '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "'"
                 linkedserver = linkedserver + "EXEC sp_addlinkedsrvlogin  '" & Replace(SQLServidorProfissional_Ver, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'"
-                DataBase.Execute(linkedserver)
+                SyncLock GetType(trunca042007)
+                    DataBase.Execute(linkedserver)
+                End SyncLock
             End If
 
             Nome_Servidor = ""

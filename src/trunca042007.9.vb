@@ -507,7 +507,9 @@ Partial Public Class trunca042007
                         cmd_ = cmd_ & "   END "
                         cmd_ = cmd_ & "EXEC sp_addlinkedserver '" & Replace(servidorprofissional, "'", "''") & "'"
                         cmd_ = cmd_ & "EXEC sp_addlinkedsrvlogin  '" & Replace(servidorprofissional, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'"
-                        Conn.Execute(cmd_)
+                        SyncLock GetType(trunca042007)
+                            Conn.Execute(cmd_)
+                        End SyncLock
                     End If
 
                     ' From here on, Conn points at the professional database. Every later query in

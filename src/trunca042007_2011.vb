@@ -50,13 +50,15 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Servidor_Profissional
         CNN2.Open(connectionString)
         ' This runs before the Try, so a failure here reaches the caller as an exception instead
-        ' of a message. The existing linked server entry is dropped first because
+        ' of a message. An existing linked server entry is dropped first because
         ' sp_addlinkedserver fails when the name is already registered. The entry is only made
         ' when the vocational server is set and differs from the main one.
         If Servidor <> Servidor_Profissional And ((Servidor_Profissional <> "")) Then
-            CNN2.Execute(("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(Servidor_Profissional, "'", "''") & "') EXEC sp_dropserver '" & (Replace(Servidor_Profissional, "'", "''") & "', 'droplogins'")))
-            CNN2.Execute(("sp_addlinkedserver '" & (Replace(Servidor_Profissional, "'", "''") & "'")))
-            CNN2.Execute("sp_addlinkedsrvlogin  '" & Replace(Servidor_Profissional, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+            SyncLock GetType(trunca042007)
+                CNN2.Execute(("IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(Servidor_Profissional, "'", "''") & "') EXEC sp_dropserver '" & (Replace(Servidor_Profissional, "'", "''") & "', 'droplogins'")))
+                CNN2.Execute(("sp_addlinkedserver '" & (Replace(Servidor_Profissional, "'", "''") & "'")))
+                CNN2.Execute("sp_addlinkedsrvlogin  '" & Replace(Servidor_Profissional, "'", "''") & "', 'false', '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "',  '" & Replace(VerificaCredencial(caminho, "Utilizador", "Trunca"), "'", "''") & "', '" & Replace(VerificaCredencial(caminho, "Password", ""), "'", "''") & "'")
+            End SyncLock
         End If
         Try
 
