@@ -1,5 +1,5 @@
-' The data classes that trunca042007 hands back, one for each interface at the end of
-' trunca042007.12.vb. Each constructor takes its values in the order that the calls pass them.
+' The data classes that trunca042007 hands back, one for each interface in Interfaces.vb.
+' Each constructor takes its values in the order that the calls pass them.
 Public Module clEstruturaDeDados
 
     Public Class clEscola
