@@ -67,9 +67,9 @@ Partial Public Class trunca042007
             SQL = SQL & "GROUP BY Nocturno.AnoLectivo, Nocturno.Numero "
             SQL = SQL & "HAVING (((Nocturno.AnoLectivo)=" & Trim(ano_lectivo) & ") AND ((Nocturno.Numero)=" & Trim(Aluno) & "));"
 
-            RsNocturnoInsert.Open("#Nocturno", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, 2)
+            RsNocturnoInsert.Open("#Nocturno", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdTable)
 
-            RsNocturno.Open(SQL, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, 1)
+            RsNocturno.Open(SQL, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             If RsNocturno.RecordCount > 0 Then
                 Do While Not RsNocturno.EOF
                     RsNocturnoInsert.AddNew()
@@ -88,9 +88,9 @@ Partial Public Class trunca042007
             SQL = "SELECT * From Faltas "
             SQL = SQL & "WHERE (ANO_LECTIVO =" & ano_lectivo & " AND N_Aluno=" & Aluno & ");"
 
-            RsNocturno.Open(SQL, cnn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, 1)
+            RsNocturno.Open(SQL, cnn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdText)
 
-            RsNocturnoInsert.Open("#Faltas_temp", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, 2)
+            RsNocturnoInsert.Open("#Faltas_temp", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdTable)
 
             Do While Not RsNocturno.EOF
                 RsNocturnoInsert.AddNew()

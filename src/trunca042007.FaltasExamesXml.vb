@@ -34,10 +34,10 @@ Partial Public Class trunca042007
             cnn2.Open(strConnString)
             ret = ""
             'abre dados do servidor
-            rsT_Conn.Open("select * from configServidor;", cnn2, 1, 3)
+            rsT_Conn.Open("select * from configServidor;", cnn2, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             ano_lectivo = CType(rsT_Conn.Fields("anolectivo").Value, Int16)
             rsT_Conn.Close()
-            rsT_Conn.Open("select * from Escola;", cnn2, 1, 3)
+            rsT_Conn.Open("select * from Escola;", cnn2, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             codigo_escola = CType(rsT_Conn.Fields("codigonovo").Value, String)
             nome_escola = rsT_Conn.Fields("escola").Value.ToString
             ' A DBNull email becomes "", since CType of DBNull to String throws.
@@ -50,13 +50,13 @@ Partial Public Class trunca042007
             rsT_Conn.Close()
             ' Must run after tipo_escola is read above. The Tipo designation is then prefixed to
             ' the school name.
-            rsT_Conn.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", cnn2, 1, 3)
+            rsT_Conn.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", cnn2, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             nome_escola = rsT_Conn.Fields("designaçao").Value.ToString & " " & nome_escola
             rsT_Conn.Close()
             If UCase(Regime) = "R" Then
                 strsql = "SELECT * from Turmas where AnoLectivo=" & CStr(ano_lectivo) & " Order by Ano,Turma;"
                 'ABRE CONEXAO
-                rsT_Conn.Open(strsql, cnn2, 1, 3)
+                rsT_Conn.Open(strsql, cnn2, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 If rsT_Conn.RecordCount > 0 Then
                     ret = CStr(rsT_Conn.RecordCount)
                 Else
@@ -66,7 +66,7 @@ Partial Public Class trunca042007
             ElseIf UCase(Regime) = "P" Or UCase(Regime) = "N" Then
                 strsql = "SELECT * from Nocturno_Turmas where AnoLectivo=" & CStr(ano_lectivo) & " Order by Ciclo,Turma;"
                 'ABRE CONEXAO
-                rsT_Conn.Open(strsql, cnn2, 1, 3)
+                rsT_Conn.Open(strsql, cnn2, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 If rsT_Conn.RecordCount > 0 Then
                     ret = CStr(rsT_Conn.RecordCount)
                 Else
@@ -201,7 +201,7 @@ Partial Public Class trunca042007
         cnn1 = New ADODB.Connection
         caminho = Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData)
         Try
-            cnn1.CursorLocation = 3
+            cnn1.CursorLocation = CursorLocationEnum.adUseClient
 
             Dim xmlInstrucao As System.Xml.XmlProcessingInstruction = xmlDoc.CreateProcessingInstruction("xml", "version='1.0' encoding='iso-8859-1'")
             xmlDoc.InsertBefore(xmlInstrucao, xmlDoc.ChildNodes.Item(0))
@@ -351,8 +351,8 @@ Partial Public Class trunca042007
             sql = sql & "D integer)"
             cnn1.Execute(sql, , )
 
-            objRs1.CursorLocation = 3
-            objRs.CursorLocation = 3
+            objRs1.CursorLocation = CursorLocationEnum.adUseClient
+            objRs.CursorLocation = CursorLocationEnum.adUseClient
             ' GROUP BY with HAVING on both key columns returns at most one row, the distinct year
             ' and number pair.
             sql = "SELECT Matric_Ident.AnoLectivo, Matric_Ident.Numero "
@@ -360,8 +360,8 @@ Partial Public Class trunca042007
             sql = sql & "GROUP BY Matric_Ident.AnoLectivo, Matric_Ident.Numero "
             sql = sql & "HAVING (((Matric_Ident.AnoLectivo)=" & Trim(CStr(ano_lectivo)) & ") AND ((Matric_Ident.Numero)=" & Trim(CStr(Aluno)) & "));"
 
-            objRs1.Open("#Matric_Ident", cnn1, 1, 3, 2)
-            objRs.Open(sql, cnn1, 1, 3, 1)
+            objRs1.Open("#Matric_Ident", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdTable)
+            objRs.Open(sql, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
             If objRs.RecordCount > 0 Then
                 While Not objRs.EOF
@@ -375,13 +375,13 @@ Partial Public Class trunca042007
             objRs1.Close()
             objRs.Close()
 
-            objRs1.CursorLocation = 3
+            objRs1.CursorLocation = CursorLocationEnum.adUseClient
             sql = "SELECT * From Faltas "
             sql = sql & "WHERE (ANO_LECTIVO =" & CStr(ano_lectivo) & " AND N_Aluno=" & CStr(Aluno) & ");"
             ' Forward-only, read-only cursor. The loop tests EOF instead of RecordCount, so a
             ' student with no absences just copies nothing.
-            objRs.Open(sql, cnn1, 0, 1, 1)
-            objRs1.Open("#Faltas_temp", cnn1, 1, 3, 2)
+            objRs.Open(sql, cnn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdText)
+            objRs1.Open("#Faltas_temp", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdTable)
             While Not objRs.EOF
                 objRs1.AddNew()
                 objRs1.Fields("ANO_LECTIVO").Value = objRs.Fields("ANO_LECTIVO").Value
@@ -397,7 +397,7 @@ Partial Public Class trunca042007
             End While
             ' The copied rows are sent by this single batch call rather than by Update on each
             ' row.
-            objRs1.UpdateBatch(3)
+            objRs1.UpdateBatch(AffectEnum.adAffectAll)
             objRs1.Close()
             objRs.Close()
 

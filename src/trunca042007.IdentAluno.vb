@@ -100,14 +100,14 @@ Partial Public Class trunca042007
             Dim xAnoLectivo As Short
             ' Only the first row is read. An empty table leaves no current record, so reading the
             ' field raises and the Catch returns the error.
-            objRS.Open("select * from configServidor;", objConn, 1, 3, 1)
+            objRS.Open("select * from configServidor;", objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
             xAnoLectivo = objRS("anolectivo").Value
 
             objRS.Close()
 
             'SEDE
-            objRS.Open("select * from Estabelecimentos Where sede=1;", objConn, 1, 3, 1)
+            objRS.Open("select * from Estabelecimentos Where sede=1;", objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             If Not IsDBNull(objRS.Fields("ID_Escola").Value) Then
                 stamp = objRS.Fields("ID_Escola").Value
             Else
@@ -117,7 +117,7 @@ Partial Public Class trunca042007
             ' each Open must follow a Close.
             objRS.Close()
             'ESCOLA
-            objRS.Open("select * from Escola;", objConn, 1, 3, 1)
+            objRS.Open("select * from Escola;", objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             ' codigo_escola, nome_escola, mail_escola and tipo_escola are class fields, copied
             ' into ObjEscola at the end. Only the first row of Escola is read.
             codigo_escola = objRS.Fields("codigonovo").Value
@@ -132,7 +132,7 @@ Partial Public Class trunca042007
             tipo_escola = objRS.Fields("ID_Tipo").Value
             objRS.Close()
             ' Designação da escola
-            objRS.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", objConn, 1, 3, 1)
+            objRS.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             ' The Tipo designation is put in front of the school name with a space, so nome_escola
             ' is only complete after this step.
             nome_escola = objRS.Fields("designaçao").Value.ToString + " " + nome_escola
@@ -198,12 +198,12 @@ Partial Public Class trunca042007
             strSQL += "ORDER BY Turmas.Ano DESC;"
 
 
-            ' adUseClient (3) makes RecordCount report the real number of rows. With a server
+            ' adUseClient makes RecordCount report the real number of rows. With a server
             ' cursor RecordCount can be -1, and the If below would treat a found pupil as absent.
             ' CursorLocation can only be set while objRS is closed, so it must stay after the
-            ' Close. The Open arguments are adOpenKeyset, adLockOptimistic and adCmdText.
-            objRS.CursorLocation = 3
-            objRS.Open(strSQL, objConn, 1, 3, 1)
+            ' Close.
+            objRS.CursorLocation = CursorLocationEnum.adUseClient
+            objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             ' Setting blnAluno_Tem_Matricula here stops the NOCTURNO, ENSPROF and professional
             ' reads further down. It does not stop the two c1 queries that follow. If they return
             ' rows, their values overwrite the ones read here.
@@ -421,8 +421,8 @@ Partial Public Class trunca042007
             strSQL += "LEFT JOIN Miretec_Apendice.dbo.T_Codigos_Postais as T_Codigos_Postais_Enc ON T_Codigos_Postais_Enc.[ID Codigo Postal]= c1_Matric_Ident.ID_Codigo_Postal "
             strSQL += "Where (Ident.Numero =" & Aluno_Ano_Turma_Regime.Numero & " And c1_matric_ident.AnoLectivo = " & xAnoLectivo & ") "
 
-            objRS.CursorLocation = 3
-            objRS.Open(strSQL, objConn, 1, 3, 1)
+            objRS.CursorLocation = CursorLocationEnum.adUseClient
+            objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             If objRS.RecordCount > 0 Then
                 blnAluno_Tem_Matricula = True
                 Do While Not objRS.EOF
@@ -574,8 +574,8 @@ Partial Public Class trunca042007
             strSQL += "LEFT JOIN Miretec_Apendice.dbo.T_Codigos_Postais as T_Codigos_Postais_Enc ON T_Codigos_Postais_Enc.[ID Codigo Postal]= c1_Matric_Ident.ID_Codigo_Postal "
             strSQL += "Where (Ident.Numero =" & Aluno_Ano_Turma_Regime.Numero & " And c1_matric_ident.AnoLectivo = " & xAnoLectivo & ") "
 
-            objRS.CursorLocation = 3
-            objRS.Open(strSQL, objConn, 1, 3, 1)
+            objRS.CursorLocation = CursorLocationEnum.adUseClient
+            objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             If objRS.RecordCount > 0 Then
                 blnAluno_Tem_Matricula = True
                 Do While Not objRS.EOF
@@ -749,8 +749,8 @@ Partial Public Class trunca042007
                 strSQL += "Having (((Ident.Numero) =" & Aluno_Ano_Turma_Regime.Numero & ") And ((Nocturno.AnoLectivo) = " & xAnoLectivo & _
                     ") AND Nocturno.Sistema = 'NOCTURNO');"
 
-                objRS.CursorLocation = 3
-                objRS.Open(strSQL, objConn, 1, 3, 1)
+                objRS.CursorLocation = CursorLocationEnum.adUseClient
+                objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
                 If objRS.RecordCount > 0 Then
                     blnAluno_Tem_Matricula = True
                     Do While Not objRS.EOF
@@ -940,8 +940,8 @@ Partial Public Class trunca042007
                 strSQL += "Having (((Ident.Numero) =" & Aluno_Ano_Turma_Regime.Numero & ") And ((Nocturno.AnoLectivo) = " & xAnoLectivo & _
                     ") AND Nocturno.Sistema = 'ENSPROF');"
 
-                objRS.CursorLocation = 3
-                objRS.Open(strSQL, objConn, 1, 3, 1)
+                objRS.CursorLocation = CursorLocationEnum.adUseClient
+                objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
                 If objRS.RecordCount > 0 Then
                     blnAluno_Tem_Matricula = True
                     Do While Not objRS.EOF
@@ -1167,8 +1167,8 @@ Partial Public Class trunca042007
                 strSQL += "HAVING D_AnoLectivo.Activo=1 AND MiretecIdent.dbo.I_IdentAluno.NumeroProcesso =" & Aluno_Ano_Turma_Regime.Numero & "; "
 
 
-                objRS.CursorLocation = 3
-                objRS.Open(strSQL, objConn, 1, 3, 1)
+                objRS.CursorLocation = CursorLocationEnum.adUseClient
+                objRS.Open(strSQL, objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
                 If objRS.RecordCount > 0 Then
                     blnAluno_Tem_Matricula = True
                     Do While Not objRS.EOF

@@ -158,13 +158,13 @@ Partial Public Class trunca042007
             ' AnoLectivo is taken from the first row of configServidor and inserted as a number
             ' into the filters below. With no row, the field read fails at EOF and the export ends
             ' in the Catch block.
-            Tabela.Open("select * from configServidor;", DataBase, 1, 3, 1)
+            Tabela.Open("select * from configServidor;", DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             AnoLectivo = Tabela.Fields("anolectivo").Value
 
             Tabela.Close()
 
-            Tabela.Open("select * from Estabelecimentos where Sede=1;", DataBase, 1, 3, 1)
+            Tabela.Open("select * from Estabelecimentos where Sede=1;", DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             ' Only a Null ID_Escola falls back to 0. If no establishment has Sede=1, the field
             ' read fails at EOF and the export ends in the Catch block.
@@ -180,7 +180,7 @@ Partial Public Class trunca042007
 
             Tabela.Close()
 
-            Tabela.Open("select * from Escola;", DataBase, 1, 3, 1)
+            Tabela.Open("select * from Escola;", DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
             ' codigo_escola, nome_escola, mail_escola and tipo_escola are not locals of this
             ' method, so their values outlive the call. Only the first row of Escola is read.
             codigo_escola = Tabela.Fields("codigonovo").Value
@@ -202,7 +202,7 @@ Partial Public Class trunca042007
 
             ' tipo_escola is inserted as a number. The designation of that type is then put in
             ' front of the school name: designação "X" and escola "Y" give "X Y".
-            Tabela.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", DataBase, 1, 3, 1)
+            Tabela.Open("select * from Tipo where id_tipo= " & CStr(tipo_escola) & ";", DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             nome_escola = Tabela.Fields("designaçao").Value.ToString + " " + nome_escola
 
@@ -321,11 +321,9 @@ Partial Public Class trunca042007
 
                 ' A client-side cursor makes RecordCount return the real number of rows. Both the
                 ' If below and the progress percentage rely on it; a server-side forward cursor
-                ' can report -1. The numeric arguments are CursorType 1 (adOpenKeyset), LockType 3
-                ' (adLockOptimistic) and Options 1 (adCmdText). CursorLocation stays adUseClient
-                ' on Tabela for every later Open.
+                ' can report -1. CursorLocation stays adUseClient on Tabela for every later Open.
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 Number = 0
 
@@ -668,7 +666,7 @@ Partial Public Class trunca042007
                 ResultadoString = ResultadoString + "ORDER BY str([c1_Turmas].[Ano]) + ' - ' + [c1_Turmas].[Turma],Ident.NOME;"
 
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 Number = 0
 
@@ -908,7 +906,7 @@ Partial Public Class trunca042007
                 ResultadoString = ResultadoString + "ORDER BY [c1_Pre_Grupos].[Grupo] + ' - ' + [c1_Pre_Classes].[Classe],Ident.NOME;"
 
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 Number = 0
 
@@ -1179,7 +1177,7 @@ Partial Public Class trunca042007
                 ResultadoString = ResultadoString + "ORDER BY Max(Nocturno.Turma), Ident.NOME;"
 
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 If Tabela.RecordCount > 0 Then
 
@@ -1466,7 +1464,7 @@ Partial Public Class trunca042007
                 ResultadoString = ResultadoString + "ORDER BY Max(Nocturno.Turma), Ident.NOME;"
 
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 If Tabela.RecordCount > 0 Then
 
@@ -1740,7 +1738,7 @@ Partial Public Class trunca042007
                 End If
 
                 Tabela.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                Tabela.Open(ResultadoString, DataBase, 1, 3, 1)
+                Tabela.Open(ResultadoString, DataBase, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
                 Number = 0
 

@@ -31,20 +31,20 @@ Partial Public Class trunca042007
         Try
             Conn.Open(str_cn)
             str_rs = ""
-            Rs_A.Open("select * from configServidor;", Conn, 1, 3)
+            Rs_A.Open("select * from configServidor;", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             ' Every later query is limited to this school year, taken from the first row of
             ' configServidor. If that table is empty, reading the field throws into the Catch.
             Dim ano_lectivo As Short = Rs_A.Fields("anolectivo").Value
             Rs_A.Close()
             ' Only the head establishment (sede=1) is read. Its ID_Escola is assigned to every
             ' evening and professional class.
-            Rs_A.Open("select * from Estabelecimentos where sede=1;", Conn, 1, 3)
+            Rs_A.Open("select * from Estabelecimentos where sede=1;", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             Dim Id_Escola As Long
             Id_Escola = Rs_A.Fields("ID_Escola").Value
             Rs_A.Close()
             ' codigo_escola, nome_escola, mail_escola and tipo_escola are class fields, not
             ' locals, and each call overwrites them.
-            Rs_A.Open("select * from Escola;", Conn, 1, 3)
+            Rs_A.Open("select * from Escola;", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             'Guarda dados da escola para enviar para o objecto do xml
             codigo_escola = Rs_A.Fields("codigonovo").Value
             nome_escola = (Rs_A.Fields("escola").Value).ToString
@@ -56,7 +56,7 @@ Partial Public Class trunca042007
             End If
             tipo_escola = Rs_A.Fields("ID_Tipo").Value
             Rs_A.Close()
-            Rs_A.Open("select * from Tipo where id_tipo= " & tipo_escola & ";", Conn, 1, 3)
+            Rs_A.Open("select * from Tipo where id_tipo= " & tipo_escola & ";", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
             ' The school's type designation and a space are placed in front of its name.
             nome_escola = (Rs_A.Fields("designaçao").Value).ToString & " " & nome_escola
             Rs_A.Close()
@@ -84,7 +84,7 @@ Partial Public Class trunca042007
                 ' "or is null" keeps those classes in the regular list instead of dropping them.
                 str_rs = str_rs & "AND (TipoCurso not in ('VOC','VOCS') or TipoCurso is null) "
                 str_rs = str_rs & "Order by Ano,Turma;"
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
@@ -96,7 +96,7 @@ Partial Public Class trunca042007
                         cmd = "select * from matric_ident  where (id_turma = " & Rs_A.Fields("id_Turma").Value & " And " & _
                                        "(((Matric_Ident.ID_Situacao)<>'TR' And (Matric_Ident.ID_Situacao)<>'EF' And (Matric_Ident.ID_Situacao)<>'AM' " & _
                                        "And (Matric_Ident.ID_Situacao)<>'NF') AND (Matric_Ident.ID_Situacao) Is not Null));"
-                        Rs_m.Open(cmd, Conn, 1, 3)
+                        Rs_m.Open(cmd, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                         ' DBNull.ToString() returns "", so the first test already catches a NULL
                         ' Turma. Both empty and NULL names become "S\ Turma".
@@ -139,7 +139,7 @@ Partial Public Class trunca042007
                 str_rs = str_rs & " Order by Ano,Turma;"
                 ' Rs_A keeps this client-side cursor for every later Open in the call.
                 Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
@@ -148,7 +148,7 @@ Partial Public Class trunca042007
                         ' whose situation is NULL. The Turmas count above excludes those students.
                         Rs_m.Open("select * from matric_ident where (id_turma = " & Rs_A.Fields("id_Turma").Value & " And " & _
                                        "(((Matric_Ident.ID_Situacao)<>'TR' And (Matric_Ident.ID_Situacao)<>'EF' And (Matric_Ident.ID_Situacao)<>'AM' " & _
-                                       "And (Matric_Ident.ID_Situacao)<>'NF') Or (Matric_Ident.ID_Situacao) Is Null));", Conn, 1, 3)
+                                       "And (Matric_Ident.ID_Situacao)<>'NF') Or (Matric_Ident.ID_Situacao) Is Null));", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
@@ -192,7 +192,7 @@ Partial Public Class trunca042007
                 str_rs = str_rs & "where c1_Pre_Classes.AnoLectivo=" & ano_lectivo
                 str_rs = str_rs & " Order by c1_Pre_Grupos.Grupo,c1_Pre_Classes.Classe;"
                 Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
@@ -200,7 +200,7 @@ Partial Public Class trunca042007
                         ' Pre-school counts include only situation 1 or NULL, read from
                         ' c1_matric_ident rather than matric_ident.
                         Rs_m.Open("select * from c1_matric_ident where (id_grupo = " & Rs_A.Fields("id_grupo").Value & " And " & _
-                                       "(((c1_Matric_Ident.ID_Situacao)=1) Or (c1_Matric_Ident.ID_Situacao) Is Null));", Conn, 1, 3)
+                                       "(((c1_Matric_Ident.ID_Situacao)=1) Or (c1_Matric_Ident.ID_Situacao) Is Null));", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = "0"
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
@@ -255,7 +255,7 @@ Partial Public Class trunca042007
                 End If
                 str_rs = str_rs & "ORDER BY Nocturno.Ciclo, Nocturno.Turma;"
                 Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
@@ -269,7 +269,7 @@ Partial Public Class trunca042007
                                   "((Nocturno.AnoLectivo) = " & ano_lectivo & ") AND Nocturno.Sistema='NOCTURNO') "
                         str_rs = str_rs & "ORDER BY Nocturno.Ciclo, Nocturno.Turma;"
                         Rs_m.CursorLocation = CursorLocationEnum.adUseClient
-                        Rs_m.Open(str_rs, Conn, 1, 3)
+                        Rs_m.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                         ' Evening rows have no establishment column, so the head school's id is
                         ' used.
@@ -322,7 +322,7 @@ Partial Public Class trunca042007
                 ' and classes without a course are left out.
                 str_rs = str_rs & "AND (TipoCurso in ('VOC','VOCS')) "
                 str_rs = str_rs & "Order by Ano,Turma;"
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
@@ -330,7 +330,7 @@ Partial Public Class trunca042007
                         Dim CMD1 As String = "select * from matric_ident  where (id_turma = " & Rs_A.Fields("id_Turma").Value & " And " & _
                                        "(((Matric_Ident.ID_Situacao)<>'TR' And (Matric_Ident.ID_Situacao)<>'EF' And (Matric_Ident.ID_Situacao)<>'AM' " & _
                                        "And (Matric_Ident.ID_Situacao)<>'NF') AND (Matric_Ident.ID_Situacao) Is not Null));"
-                        Rs_m.Open(CMD1, Conn, 1, 3)
+                        Rs_m.Open(CMD1, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
@@ -365,14 +365,14 @@ Partial Public Class trunca042007
                 str_rs = str_rs & "where Ano_Lectivo=" & ano_lectivo
                 str_rs = str_rs & " Order by Ano,Turma;"
                 Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                Rs_A.Open(str_rs, Conn, 1, 3)
+                Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                 n = 0
                 If Rs_A.RecordCount > 0 Then
                     Do While Not Rs_A.EOF = True
                         Rs_m.CursorLocation = CursorLocationEnum.adUseClient
                         Rs_m.Open("select * from matric_ident where (id_turma = " & Rs_A.Fields("id_Turma").Value & " And " & _
                                        "(((Matric_Ident.ID_Situacao)<>'TR' And (Matric_Ident.ID_Situacao)<>'EF' And (Matric_Ident.ID_Situacao)<>'AM' " & _
-                                       "And (Matric_Ident.ID_Situacao)<>'NF') Or (Matric_Ident.ID_Situacao) Is Null));", Conn, 1, 3)
+                                       "And (Matric_Ident.ID_Situacao)<>'NF') Or (Matric_Ident.ID_Situacao) Is Null));", Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                         str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
@@ -450,7 +450,7 @@ Partial Public Class trunca042007
                     End If
                     str_rs = str_rs & "ORDER BY Ano, Nocturno.Turma;"
                     Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                    Rs_A.Open(str_rs, Conn, 1, 3)
+                    Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                     n = 0
                     If Rs_A.RecordCount > 0 Then
                         Do While Not Rs_A.EOF = True
@@ -461,7 +461,7 @@ Partial Public Class trunca042007
                                       "((Nocturno.AnoLectivo) = " & ano_lectivo & ") AND Nocturno.Sistema='ENSPROF') "
                             str_rs = str_rs & "ORDER BY Nocturno.Ciclo, Nocturno.Turma;"
                             Rs_m.CursorLocation = CursorLocationEnum.adUseClient
-                            Rs_m.Open(str_rs, Conn, 1, 3)
+                            Rs_m.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                             str_ano_turma = (Rs_A.Fields("Ano").Value).ToString
                             str_id_estabelecimento = Id_Escola
                             str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
@@ -539,7 +539,7 @@ Partial Public Class trunca042007
                     End If
                     str_rs = str_rs & "ORDER BY C_DistribuicaoCurricular.Ano, M_Turma.Designacao;"
                     Rs_A.CursorLocation = CursorLocationEnum.adUseClient
-                    Rs_A.Open(str_rs, Conn, 1, 3)
+                    Rs_A.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                     n = 0
                     If Rs_A.RecordCount > 0 Then
                         Do While Not Rs_A.EOF = True
@@ -551,7 +551,7 @@ Partial Public Class trunca042007
                             str_rs = str_rs & "GROUP BY M_Turma.Designacao, D_AnoLectivo.Activo, M_Matricula.FK_Aluno "
                             str_rs = str_rs & "HAVING (((M_Turma.Designacao)='" & Replace((IIf(Not IsDBNull(Rs_A.Fields("Turma").Value), Rs_A.Fields("Turma").Value, "")).ToString, "'", "''") & "') AND ((D_AnoLectivo.Activo)=1)); "
                             Rs_m.CursorLocation = CursorLocationEnum.adUseClient
-                            Rs_m.Open(str_rs, Conn, 1, 3)
+                            Rs_m.Open(str_rs, Conn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
                             ' The professional database numbers curriculum years from 1, and
                             ' adding 9 moves them onto the regular scale: 1 becomes 10 and 3
                             ' becomes 12. That puts these classes in cycle "S". A non-numeric Ano

@@ -69,12 +69,12 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 ListaNFP = New clNotasFaltasP(mensagem, Escola, listasubNFP)
                 Return ListaNFP
             End If
-            rs.Open("select * from configServidor;", CNN2, 1, 3)
+            rs.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
             ' anolectivo must fit in a Short, because of the CShort conversion, even though it is
             ' stored in an Integer.
             Ano_Lectivo = CShort(rs.Fields("anolectivo").Value)
             rs.Close()
-            rs.Open("select * from Escola;", CNN2, 1, 3)
+            rs.Open("select * from Escola;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
             ' Only the first row of Escola is read. An empty table makes Fields fail at EOF, which
             ' ends in the Catch.
             codigo_escola = rs.Fields("codigonovo").Value
@@ -86,7 +86,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
             End If
             tipo_escola = rs.Fields("ID_Tipo").Value
             rs.Close()
-            rs.Open("select * from Tipo where id_tipo= " & tipo_escola & ";", CNN2, 1, 3)
+            rs.Open("select * from Tipo where id_tipo= " & tipo_escola & ";", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
             ' The type designation is prefixed to the school name with one space between them.
             nome_escola = rs.Fields("designaçao").Value.ToString & " " & nome_escola
             rs.Close()
@@ -114,7 +114,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 "ON D_AnoLectivo.Ano = M_Turma.AnoLectivo) ON D_SituacaoMatricula.PK_SituacaoMatricula = M_LinhaMatricula.FK_SituacaoMatricula " & _
                 "WHERE(((MiretecIdent.dbo.I_IdentAluno.NumeroProcesso) = " & _
                  Trim(Numero) & ") And ((D_AnoLectivo.Activo) = 1)) ORDER BY C_MatrizCurricular.Ordem;"), _
-                CNN2, 1, 3)
+                CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
 
                 While Not rs.EOF
                     ' Disciplinatemp receives the Numero column, which is the student's process
@@ -167,7 +167,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 ' A client-side cursor gives a real RecordCount and supports MoveFirst and Find,
                 ' which the subject loop below relies on.
                 rs3.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-                rs3.Open(sql, CNN2, 1, 3)
+                rs3.Open(sql, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
 
                 sql = "SELECT Nocturno.Numero, Nocturno.Turma, " & _
                 "CURRICULOSNOC.ID_Discip, CURRICULOSNOC.Ordem, Disciplinas.NomeCompleto,  Nocturno.ID_Situacao, case when " & _
@@ -186,7 +186,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 sql &= "group By Nocturno.Numero, Nocturno.Turma,CURRICULOSNOC.ID_Discip, CURRICULOSNOC.Ordem, Disciplinas.NomeCompleto, Nocturno.ID_Situacao, " & _
                 "NocturnoIdent.AnoLectivo1, NocturnoIdent.AnoLectivo2, NocturnoIdent.AnoLectivo3, NocturnoConcl.media "
                 sql &= "ORDER BY NomeCompleto;"
-                rs.Open(sql, CNN2, 1, 3)
+                rs.Open(sql, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
 
                 While Not rs.EOF
                     Ano = rs.Fields("Ano").Value
@@ -307,7 +307,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
 
         ' A client-side cursor makes RecordCount exact rather than -1.
         rs3.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rs3.Open(Sql, CNN2, 1, 3)
+        rs3.Open(Sql, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
         Dim totalFaltas As Integer = 0
         If rs3.RecordCount > 0 Then
 
@@ -340,7 +340,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Sql = Sql + "and Falta ='" & Replace(Falta.ToString, "'", "''") & "';"
 
         rs3.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rs3.Open(Sql, CNN2, 1, 3)
+        rs3.Open(Sql, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
         Dim totalFaltas As Integer = 0
 
         If rs3.RecordCount > 0 Then
@@ -394,7 +394,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                "And ((C_MatrizCurricular.FK_Disciplina) = " & FK_Disciplina & ") " & _
                "And ((D_AnoLectivo.Activo) = 1)) "
             Sql = Sql + "ORDER BY MiretecIdent.dbo.I_IdentAluno.NumeroProcesso, C_MatrizCurricular.FK_Disciplina, C_ModuloCurricular.Numero;"
-            rs.Open(Sql, CNN2, 1, 3)
+            rs.Open(Sql, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
             While Not rs.EOF
                 ' A NULL DataNota becomes "" through ToString, so modules without a grade date are
                 ' left out.

@@ -22,7 +22,7 @@ Partial Public Class trunca042007
         Try
             ' The current school year is taken from the first row of configServidor. Only grades
             ' recorded for that year are returned.
-            reed.Open("select * from configServidor;", CNN2, 1, 3, 1)
+            reed.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
             Anolectivo = reed.Fields("anolectivo").Value
             reed.Close()
 
@@ -36,7 +36,7 @@ Partial Public Class trunca042007
             ' is read into an Integer below.
             SQLmodulos = SQLmodulos & "AND  isnumeric(Nocturno.ID_Situacao)=1 AND Nocturno.ID_Discip='" & Replace(Id_Discip, "'", "''") & "' "
             SQLmodulos = SQLmodulos & "order by Unidade;"
-            reed.Open(SQLmodulos, CNN2, 1, 3, 1)
+            reed.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
 
             Do While reed.EOF <> True
@@ -94,7 +94,7 @@ Partial Public Class trunca042007
         Dim reed As New ADODB.Recordset
 
         Try
-            reed.Open("select * from configServidor;", CNN2, 1, 3, 1)
+            reed.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
             Anolectivo = reed.Fields("anolectivo").Value
             reed.Close()
 
@@ -110,7 +110,7 @@ Partial Public Class trunca042007
             SQLmodulos = SQLmodulos & "AND (Matric_Modulos.AnoLectivo = " & Anolectivo & ") "
             SQLmodulos = SQLmodulos & "and Disciplinas_Modulos.ID_Discip = '" & Replace(Id_Discip, "'", "''") & "' "
             SQLmodulos = SQLmodulos & "order by Modulo;"
-            reed.Open(SQLmodulos, CNN2, 1, 3, 1)
+            reed.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             Do While reed.EOF <> True
 
@@ -184,7 +184,7 @@ Partial Public Class trunca042007
             ' A client-side cursor makes RecordCount exact for the establishment query. The cursor
             ' type requested there is then served as a static one.
             rees.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-            rees.Open("select * from configServidor;", CNN, 1, 3, 1)
+            rees.Open("select * from configServidor;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
             Anolectivo = rees.Fields("anolectivo").Value
             rees.Close()
 
@@ -198,7 +198,7 @@ Partial Public Class trunca042007
             SQLCurrSec = SQLCurrSec & "order by ID_Escola"
 
 
-            rees.Open(SQLCurrSec, CNN, 2, 3, 1)
+            rees.Open(SQLCurrSec, CNN, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             If rees.RecordCount > 0 Then
                 Do While rees.EOF <> True
@@ -213,7 +213,7 @@ Partial Public Class trunca042007
             End If
             rees.Close()
             ' Only the first row of Escola is read.
-            rees.Open("select * from Escola;", CNN, 1, 3, 1)
+            rees.Open("select * from Escola;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
             codigo_escola = rees.Fields("codigonovo").Value
             nome_escola = rees.Fields("escola").Value.ToString
