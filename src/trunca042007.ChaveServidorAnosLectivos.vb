@@ -274,7 +274,7 @@ Partial Public Class trunca042007
     ''' </summary>
     Public Function Lista_AnosLectivos_RegBio_2_3_S_P_N(ByVal Numero As Long, ByVal caminho As String) As clAlunosAnosLectivos
         Dim MSG As String
-        Dim smbdd As String
+        Dim SQL As String
         Dim Numdesig As Integer
         'Declara variáveis;
         Dim Desig As String
@@ -317,21 +317,21 @@ Partial Public Class trunca042007
 
             ' A # table is private to this connection's session. It exists only while cnn1 stays
             ' open, and only queries on cnn1 can see it.
-            smbdd = "create table #AnosLectivos_RegBio("
-            smbdd = smbdd & "AnoLectivo integer not null, "
-            smbdd = smbdd & "Designacao integer not null, "
-            smbdd = smbdd & "Regime integer, "
-            smbdd = smbdd & "Activo bit DEFAULT 0 )"
+            SQL = "create table #AnosLectivos_RegBio("
+            SQL = SQL & "AnoLectivo integer not null, "
+            SQL = SQL & "Designacao integer not null, "
+            SQL = SQL & "Regime integer, "
+            SQL = SQL & "Activo bit DEFAULT 0 )"
 
-            cnn1.Execute(smbdd)
+            cnn1.Execute(SQL)
 
             ' DISTINCT keeps each regular-course year once, even when the student has several
             ' matriculation rows for it.
-            smbdd = "SELECT distinct Matric_Ident.Numero, Matric_Ident.AnoLectivo "
-            smbdd = smbdd & "From Matric_Ident "
-            smbdd = smbdd & "WHERE (((Matric_Ident.Numero)=" & Numero & "));"
+            SQL = "SELECT distinct Matric_Ident.Numero, Matric_Ident.AnoLectivo "
+            SQL = SQL & "From Matric_Ident "
+            SQL = SQL & "WHERE (((Matric_Ident.Numero)=" & Numero & "));"
 
-            RecTempAnosLectVer.Open(smbdd, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
+            RecTempAnosLectVer.Open(SQL, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
             RecTempAnosLect.Open("select * from #AnosLectivos_RegBio;", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
@@ -364,14 +364,14 @@ Partial Public Class trunca042007
             RecTempAnosLect.Close()
             RecTempAnosLectVer.Close()
 
-            smbdd = "SELECT Nocturno.Numero, Nocturno.AnoLectivo "
-            smbdd = smbdd & "From Nocturno "
-            smbdd = smbdd & "GROUP BY Nocturno.Numero, Nocturno.AnoLectivo "
+            SQL = "SELECT Nocturno.Numero, Nocturno.AnoLectivo "
+            SQL = SQL & "From Nocturno "
+            SQL = SQL & "GROUP BY Nocturno.Numero, Nocturno.AnoLectivo "
             ' Night-course rows with AnoLectivo 0 or less are left out.
-            smbdd = smbdd & "HAVING (((Nocturno.AnoLectivo)>0) AND ((Nocturno.Numero)=" & Numero & "));"
+            SQL = SQL & "HAVING (((Nocturno.AnoLectivo)>0) AND ((Nocturno.Numero)=" & Numero & "));"
 
 
-            RecTempAnosLectVer.Open(smbdd, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
+            RecTempAnosLectVer.Open(SQL, cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             RecTempAnosLect.Open("select * from #AnosLectivos_RegBio;", cnn1, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 

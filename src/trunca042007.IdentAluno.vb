@@ -81,7 +81,7 @@ Partial Public Class trunca042007
         Try
             objConn.Open(cstring)
 
-            Dim stamp As Long
+            Dim Id_Escola As Long
 
             ' The licence is checked before any pupil data is read. On failure the same text goes
             ' to Gera_Xml2 and into the result, with ObjEscola still empty and no pupil.
@@ -109,9 +109,9 @@ Partial Public Class trunca042007
             'SEDE
             objRS.Open("select * from Estabelecimentos Where sede=1;", objConn, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
             If Not IsDBNull(objRS.Fields("ID_Escola").Value) Then
-                stamp = objRS.Fields("ID_Escola").Value
+                Id_Escola = objRS.Fields("ID_Escola").Value
             Else
-                stamp = 0
+                Id_Escola = 0
             End If
             ' objRS is reused for every query. Opening a Recordset that is already open raises, so
             ' each Open must follow a Close.
@@ -801,7 +801,7 @@ Partial Public Class trunca042007
                             xTurma = IIf(IsDBNull(objRS("Maxdeturma").Value) OrElse CStr(objRS("Maxdeturma").Value) = "", "S\ Turma", objRS("Maxdeturma").Value).ToString()
                             ' Nocturno has no establishment column, so the sede's ID_Escola read
                             ' at the start is used. It is 0 when the sede has none.
-                            xID_Estabelecimento = stamp
+                            xID_Estabelecimento = Id_Escola
                             xNumero = objRS("Numero").Value
                             If (IsDate(objRS("Nascimento").Value)) Then
                                 xNascimento = objRS("Nascimento").Value
@@ -988,7 +988,7 @@ Partial Public Class trunca042007
                             xAno_Turma = objRS("Ano").Value.ToString()
                             ' Same class fallback and sede establishment as in the NOCTURNO loop.
                             xTurma = IIf(IsDBNull(objRS("Maxdeturma").Value) OrElse CStr(objRS("Maxdeturma").Value) = "", "S\ Turma", objRS("Maxdeturma").Value).ToString()
-                            xID_Estabelecimento = stamp
+                            xID_Estabelecimento = Id_Escola
                             xNumero = objRS("Numero").Value
                             If (IsDate(objRS("Nascimento").Value)) Then
                                 xNascimento = objRS("Nascimento").Value
@@ -1218,7 +1218,7 @@ Partial Public Class trunca042007
                         xTurma = objRS("Turma").Value.ToString()
                         ' The professional tables give no establishment, so the sede's ID_Escola
                         ' from the start is used.
-                        xID_Estabelecimento = stamp
+                        xID_Estabelecimento = Id_Escola
                         xNumero = objRS("Numero").Value
                         If (IsDate(objRS("Nascimento").Value)) Then
                             xNascimento = objRS("Nascimento").Value

@@ -15,7 +15,7 @@ Partial Public Class trunca042007
         Dim Disciplina As String
         Dim Falta As String
         Dim DataFt As DateTime
-        Dim Aluno As String = ""
+        Dim mensagem As String = ""
         Dim IdAluno As Long = Numero
         Dim P1F As DateTime
         Dim P1I As DateTime
@@ -171,18 +171,18 @@ Partial Public Class trunca042007
 
             ' This notice is set only when neither database yielded a row.
             If Lista.Count = 0 Then
-                Aluno = "Não existem faltas para este aluno no presente ano lectivo!"
+                mensagem = "Não existem faltas para este aluno no presente ano lectivo!"
             End If
             ' IdAluno holds the N_Aluno of the last row read, or Numero when there were none.
-            Dim temp As New clFaltas(Aluno, IdAluno, Lista)
+            Dim temp As New clFaltas(mensagem, IdAluno, Lista)
             ListaFaltasAluno = temp
 
         Catch e As Exception
             ' The error is logged through Gera_Xml2 and also returned in the message field, with
             ' any rows already collected.
             Gera_Xml2("Mensagem: " & e.Message & " Linha: " & e.StackTrace, caminho)
-            Aluno = "Mensagem: " & e.Message & " Linha: " & e.StackTrace
-            Dim temp As New clFaltas(Aluno, IdAluno, Lista)
+            mensagem = "Mensagem: " & e.Message & " Linha: " & e.StackTrace
+            Dim temp As New clFaltas(mensagem, IdAluno, Lista)
             ListaFaltasAluno = temp
         Finally
             If conn.State = ObjectStateEnum.adStateOpen Then conn.Close()

@@ -17,14 +17,14 @@ Partial Public Class trunca042007
         Dim str_rs As String, Escola As New clEscola("", "", "")
         Dim lista_Turmas As New List(Of subclTurmas)
         Dim str_ano_turma As String, str_turma_turma As String, str_id_estabelecimento As Long, str_totalidades As Integer
-        Dim b_Modulo1, b_Modulo2, b_Modulo3 As Boolean
-        Dim ano_turma As String = ""
-        Dim ima As String = VerificaServidor(caminho)
+        Dim consultaWeb1, consultaWeb2, consultaWeb3 As Boolean
+        Dim ciclo As String = ""
+        Dim servidor As String = VerificaServidor(caminho)
         Dim servidorprofissional As String = VerificaServidorProfissional(caminho)
         Dim cmd As String
         Dim str_cn As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
         str_cn = str_cn & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
-        str_cn = str_cn & "Initial Catalog=Miretec;Data Source=" & ima
+        str_cn = str_cn & "Initial Catalog=Miretec;Data Source=" & servidor
         Dim str_cn_prof As String = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
         str_cn_prof = str_cn_prof & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
         str_cn_prof = str_cn_prof & "Initial Catalog=MiretecProfissional;Data Source=" & servidorprofissional
@@ -104,9 +104,9 @@ Partial Public Class trunca042007
                         ' Classes with no establishment get 0 as their establishment id.
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_totalidades = Rs_m.RecordCount
-                        b_Modulo1 = Rs_A.Fields("ConsultaWeb1").Value
-                        b_Modulo2 = Rs_A.Fields("ConsultaWeb2").Value
-                        b_Modulo3 = Rs_A.Fields("ConsultaWeb3").Value
+                        consultaWeb1 = Rs_A.Fields("ConsultaWeb1").Value
+                        consultaWeb2 = Rs_A.Fields("ConsultaWeb2").Value
+                        consultaWeb3 = Rs_A.Fields("ConsultaWeb3").Value
                         Rs_m.Close()
                         n = n + 1
                         ' Maps the school year to a cycle label: 1–4 gives "1", 5–6 gives "2", 7–9
@@ -114,19 +114,19 @@ Partial Public Class trunca042007
                         ' block is repeated in every loop and must stay in step.
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -153,9 +153,9 @@ Partial Public Class trunca042007
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                         str_totalidades = Rs_m.RecordCount
-                        b_Modulo1 = True
-                        b_Modulo2 = True
-                        b_Modulo3 = True
+                        consultaWeb1 = True
+                        consultaWeb2 = True
+                        consultaWeb3 = True
                         Rs_m.Close()
                         n = n + 1
                         ' Progress is a percentage of the rows in the current query. For example,
@@ -165,19 +165,19 @@ Partial Public Class trunca042007
 
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -211,19 +211,19 @@ Partial Public Class trunca042007
 
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -276,27 +276,27 @@ Partial Public Class trunca042007
                         str_id_estabelecimento = Id_Escola
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                         str_totalidades = Rs_m.RecordCount
-                        b_Modulo1 = Rs_A.Fields("ConsultaWeb1").Value
-                        b_Modulo2 = Rs_A.Fields("ConsultaWeb2").Value
-                        b_Modulo3 = Rs_A.Fields("ConsultaWeb3").Value
+                        consultaWeb1 = Rs_A.Fields("ConsultaWeb1").Value
+                        consultaWeb2 = Rs_A.Fields("ConsultaWeb2").Value
+                        consultaWeb3 = Rs_A.Fields("ConsultaWeb3").Value
                         Rs_m.Close()
                         n = n + 1
                         Progresso = (n / Rs_A.RecordCount) * 100
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -335,27 +335,27 @@ Partial Public Class trunca042007
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_totalidades = Rs_m.RecordCount
-                        b_Modulo1 = Rs_A.Fields("ConsultaWeb1").Value
-                        b_Modulo2 = Rs_A.Fields("ConsultaWeb2").Value
-                        b_Modulo3 = Rs_A.Fields("ConsultaWeb3").Value
+                        consultaWeb1 = Rs_A.Fields("ConsultaWeb1").Value
+                        consultaWeb2 = Rs_A.Fields("ConsultaWeb2").Value
+                        consultaWeb3 = Rs_A.Fields("ConsultaWeb3").Value
                         Rs_m.Close()
                         n = n + 1
 
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -377,28 +377,28 @@ Partial Public Class trunca042007
                         str_id_estabelecimento = IIf(IsDBNull(Rs_A.Fields("ID_Estabelecimento").Value), 0, Rs_A.Fields("ID_Estabelecimento").Value)
                         str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                         str_totalidades = Rs_m.RecordCount
-                        b_Modulo1 = True
-                        b_Modulo2 = True
-                        b_Modulo3 = True
+                        consultaWeb1 = True
+                        consultaWeb2 = True
+                        consultaWeb3 = True
                         Rs_m.Close()
                         n = n + 1
                         Progresso = (n / Rs_A.RecordCount) * 100
 
                         Select Case CInt(str_ano_turma)
                             Case 1, 2, 3, 4
-                                ano_turma = "1"
+                                ciclo = "1"
                             Case 5, 6
-                                ano_turma = "2"
+                                ciclo = "2"
                             Case 7, 8, 9
-                                ano_turma = "3"
+                                ciclo = "3"
                             Case 10, 11, 12
-                                ano_turma = "S"
+                                ciclo = "S"
                             Case 91
-                                ano_turma = "Sem Ciclo"
+                                ciclo = "Sem Ciclo"
                             Case 0
-                                ano_turma = "Pré"
+                                ciclo = "Pré"
                         End Select
-                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                        Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                         lista_Turmas.Add(subturmas)
                         Rs_A.MoveNext()
                     Loop
@@ -466,27 +466,27 @@ Partial Public Class trunca042007
                             str_id_estabelecimento = Id_Escola
                             str_turma_turma = IIf((Rs_A.Fields("Turma").Value).ToString = "" Or IsDBNull(Rs_A.Fields("turma").Value), "S\ Turma", Rs_A.Fields("Turma").Value).ToString
                             str_totalidades = Rs_m.RecordCount
-                            b_Modulo1 = Rs_A.Fields("ConsultaWeb1").Value
-                            b_Modulo2 = Rs_A.Fields("ConsultaWeb2").Value
-                            b_Modulo3 = Rs_A.Fields("ConsultaWeb3").Value
+                            consultaWeb1 = Rs_A.Fields("ConsultaWeb1").Value
+                            consultaWeb2 = Rs_A.Fields("ConsultaWeb2").Value
+                            consultaWeb3 = Rs_A.Fields("ConsultaWeb3").Value
                             Rs_m.Close()
                             n = n + 1
                             Progresso = (n / Rs_A.RecordCount) * 100
                             Select Case CInt(str_ano_turma)
                                 Case 1, 2, 3, 4
-                                    ano_turma = "1"
+                                    ciclo = "1"
                                 Case 5, 6
-                                    ano_turma = "2"
+                                    ciclo = "2"
                                 Case 7, 8, 9
-                                    ano_turma = "3"
+                                    ciclo = "3"
                                 Case 10, 11, 12
-                                    ano_turma = "S"
+                                    ciclo = "S"
                                 Case 91
-                                    ano_turma = "Sem Ciclo"
+                                    ciclo = "Sem Ciclo"
                                 Case 0
-                                    ano_turma = "Pré"
+                                    ciclo = "Pré"
                             End Select
-                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                             lista_Turmas.Add(subturmas)
                             Rs_A.MoveNext()
                         Loop
@@ -499,7 +499,7 @@ Partial Public Class trunca042007
                     ' every call where the professional server differs from the main one. This
                     ' needs server-level rights on the main server. The filter server_id != 0
                     ' leaves out the local server's own entry.
-                    If ima <> servidorprofissional Then
+                    If servidor <> servidorprofissional Then
                         Dim cmd_ As String
                         cmd_ = "IF EXISTS (SELECT name FROM sys.servers WHERE (server_id != 0) AND [name] ='" & Replace(servidorprofissional, "'", "''") & "') "
                         cmd_ = cmd_ & "   BEGIN "
@@ -565,19 +565,19 @@ Partial Public Class trunca042007
                             Progresso = (n / Rs_A.RecordCount) * 100
                             Select Case CInt(str_ano_turma)
                                 Case 1, 2, 3, 4
-                                    ano_turma = "1"
+                                    ciclo = "1"
                                 Case 5, 6
-                                    ano_turma = "2"
+                                    ciclo = "2"
                                 Case 7, 8, 9
-                                    ano_turma = "3"
+                                    ciclo = "3"
                                 Case 10, 11, 12
-                                    ano_turma = "S"
+                                    ciclo = "S"
                                 Case 91
-                                    ano_turma = "Sem Ciclo"
+                                    ciclo = "Sem Ciclo"
                                 Case 0
-                                    ano_turma = "Pré"
+                                    ciclo = "Pré"
                             End Select
-                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ano_turma, str_totalidades, str_id_estabelecimento, b_Modulo1, b_Modulo2, b_Modulo3)
+                            Dim subturmas As New subclTurmas(str_ano_turma, str_turma_turma, ciclo, str_totalidades, str_id_estabelecimento, consultaWeb1, consultaWeb2, consultaWeb3)
                             lista_Turmas.Add(subturmas)
                             Rs_A.MoveNext()
                         Loop

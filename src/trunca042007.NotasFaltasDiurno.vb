@@ -15,11 +15,11 @@ Partial Public Class trunca042007
         Ano_T = New Ano_Turma_Regime()
         Ano_T.Numero = Numero
         Ano_T.Caminho_Winga = caminho
-        Dim strSQL, Ano, cCaminho, ID_Curso, ID_Disc As String
+        Dim strSQL, Ano, strConn, ID_Curso, ID_Disc As String
         Dim AlineasFinal As tpAlineas()
-        Dim UsaFaltas, imtrunca As Boolean
-        Dim Ldto As String
-        Dim TO_Aluno, TO_Alineas, Ordem, ID_Matric, ID_Turma As Integer
+        Dim UsaFaltas, CursoN1 As Boolean
+        Dim Turma As String
+        Dim NAlineas, TO_Alineas, Ordem, ID_Matric, ID_Turma As Integer
         Dim Resultado As clNotasFaltasD
         Dim Observ As String
         Dim DataSituacao As Date
@@ -39,7 +39,7 @@ Partial Public Class trunca042007
         Dim ID_Curriculo, anolectivo As Integer
         Dim Observ2 As String
         Dim Nota_Global As String
-        Dim tmpFaltas As Boolean
+        Dim Interno As Boolean
         Dim Num As Long
         Escola = New clEscola("", "", "")
         Dim Alineas As tpAlineas() = Nothing
@@ -48,22 +48,22 @@ Partial Public Class trunca042007
         AlineasFinal = Nothing
         ListaNotasFinal = Nothing
         Ano = Nothing
-        Ldto = Nothing
+        Turma = Nothing
         DescrDisc = Nothing
         Observ2 = Nothing
         ListaNotas = New List(Of subclNotasFaltasD)
         Dim MatricIdent As String
-        cCaminho = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
-        cCaminho = cCaminho & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
-        cCaminho = cCaminho + "Initial Catalog=Miretec" & ";Data Source=" & VerificaServidor(caminho)
+        strConn = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConn = strConn & "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
+        strConn = strConn + "Initial Catalog=Miretec" & ";Data Source=" & VerificaServidor(caminho)
         Try
-            Conexao.Open(cCaminho)
+            Conexao.Open(strConn)
             ' The licence is checked before any school data is read. On failure the message is
             ' written through Gera_Xml2 and returned with an empty school and Nothing lists.
             If VerificarLicenca(Conexao, 1005, caminho, False) = False Then
                 Gera_Xml2("Licença Inválida ou inexistente!", caminho)
                 Observ = "Licença Inválida ou inexistente!"
-                Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
+                Resultado = New clNotasFaltasD(Observ, Escola, NAlineas, AlineasFinal, ListaNotasFinal)
                 Return Resultado
 
             End If
@@ -102,7 +102,7 @@ Partial Public Class trunca042007
                 MatricIdent = MatricIdent & "WHERE (((Matric_Ident.Numero)=" & Ano_T.Numero & ") AND ((Matric_Ident.AnoLectivo)=" & Trim(anolectivo) & ") );"
             Else
                 Observ = "Aluno Inexistente!"
-                Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
+                Resultado = New clNotasFaltasD(Observ, Escola, NAlineas, AlineasFinal, ListaNotasFinal)
                 Return Resultado
             End If
             ' A client-side cursor makes RecordCount the real row count, which both the empty
@@ -122,14 +122,14 @@ Partial Public Class trunca042007
                     UsaFaltas = rsAluno.Fields("UsaFaltas").Value
                     ID_Turma = rsAluno.Fields("Id_Turma").Value
                     Ano = CInt(rsAluno.Fields("Ano").Value).ToString
-                    Ldto = rsAluno.Fields("Turma").Value
+                    Turma = rsAluno.Fields("Turma").Value
                     AuxTriinicial = False
                     AuxTriinicial = rsAluno.Fields("Transita").Value
 
                     Ciclo = ""
-                    Dim _imtrunca As Boolean = rsAluno.Fields("ConsultaWeb1").Value
-                    Dim _imtrunca2 As Boolean = rsAluno.Fields("ConsultaWeb2").Value
-                    Dim _imtrunca3 As Boolean = rsAluno.Fields("ConsultaWeb3").Value
+                    Dim ConsultaWeb1 As Boolean = rsAluno.Fields("ConsultaWeb1").Value
+                    Dim ConsultaWeb2 As Boolean = rsAluno.Fields("ConsultaWeb2").Value
+                    Dim ConsultaWeb3 As Boolean = rsAluno.Fields("ConsultaWeb3").Value
                     ' The school year gives the cycle passed to VerificaAlinea. Years 1–4 give
                     ' "1", 5–6 give "2", 7–9 give "3", 10–12 give "S" and 91 gives "9". Any
                     ' other year leaves it empty.
@@ -168,9 +168,9 @@ Partial Public Class trunca042007
                     End If
                     ' The first letter of ID_Curso picks the curriculum tables: "C" uses
                     ' CurriculosSec, "N" uses CurriculosN1 and turns on the exam and CIF
-                    ' handling through imtrunca, and anything else uses Curriculo. All three
+                    ' handling through CursoN1, and anything else uses Curriculo. All three
                     ' queries keep the subjects in curriculum order.
-                    imtrunca = False
+                    CursoN1 = False
                     Select Case Left(ID_Curso, 1)
                         Case "C"
                             strSQL = "SELECT Matric.*, Disciplinas.ID_Discip, Disciplinas.NomeCompleto, Disciplinas.NomeReduzido, Disciplinas.Abrev1, Grupos.ID_Grupo, CurriculosSec.ProvaGlobal, CurriculosSec.Ordem, CurriculosSec.Terminal, CurriculosSec.Ano, Grupos.Grelha "
@@ -178,7 +178,7 @@ Partial Public Class trunca042007
                             strSQL = strSQL & "WHERE (((Matric.Numero)=" & Trim(Num) & ") AND ((AnoLectivo)=" & Trim(anolectivo) & ")AND ((Matric.ID_Matric)=" & Trim(ID_Matric) & ")) "
                             strSQL = strSQL & "ORDER BY CurriculosSec.ORDEM"
                         Case "N"
-                            imtrunca = True
+                            CursoN1 = True
                             strSQL = "SELECT Matric.*, Disciplinas.ID_Discip, Disciplinas.NomeCompleto, Disciplinas.NomeReduzido, Disciplinas.Abrev1, Grupos.ID_Grupo, CurriculosN1.ProvaGlobal, CurriculosN1.Ordem, CurriculosN1.Terminal, CurriculosN1.Ano, Grupos.Grelha "
                             strSQL = strSQL & "FROM Grupos RIGHT JOIN (Matric LEFT JOIN (CursosN1 RIGHT JOIN (Disciplinas RIGHT JOIN CurriculosN1 ON Disciplinas.ID_Discip = CurriculosN1.ID_Discip) ON CursosN1.ID_Curso = CurriculosN1.ID_Curso) ON Matric.ID_Curriculo = CurriculosN1.ID_Curriculo) ON Grupos.ID_Grupo = CurriculosN1.ID_Grupo "
                             strSQL = strSQL & "WHERE (((Matric.Numero)=" & Trim(Num) & ") AND ((AnoLectivo)=" & Trim(anolectivo) & ")AND ((Matric.ID_Matric)=" & Trim(ID_Matric) & ")) "
@@ -201,12 +201,12 @@ Partial Public Class trunca042007
                         Dim cNotas_interm3 As String = Nothing
                         Dim cNotas_Prova_global_1 As String = Nothing
                         Dim notaCI_Disciplina As String = Nothing
-                        Dim auxID_Siruacao As String = Nothing
+                        Dim auxID_Situacao As String = Nothing
                         Dim cFaltasI As String = Nothing
                         Dim cFaltasJ As String = Nothing
                         Dim cNotas_PG_2 As String = Nothing
                         Dim nNotas_PG_2 As String = Nothing
-                        Dim esc2 As String = Nothing
+                        Dim CFD As String = Nothing
                         Dim CIF As String = Nothing
                         ' Subjects whose situation is "--" are left out of the result
                         ' completely. CStr on a Null situation raises an error, which goes to
@@ -235,7 +235,7 @@ Partial Public Class trunca042007
                             cNotas_interm3 = rsCurso.Fields("AvalInterm3").Value.ToString
                             ' CIF is shown only for "N" courses, and a stored "0" is shown as
                             ' "-".
-                            If imtrunca = True And rsCurso.Fields("Nota_CIF").Value.ToString <> "0" Then
+                            If CursoN1 = True And rsCurso.Fields("Nota_CIF").Value.ToString <> "0" Then
                                 CIF = rsCurso.Fields("Nota_CIF").Value.ToString
                             Else
                                 CIF = "-"
@@ -246,7 +246,7 @@ Partial Public Class trunca042007
                             ' situation leaves the column as Nothing.
                             Select Case rsCurso.Fields("ID_Situacao").Value.ToString
                                 Case "X", "M", "AS"
-                                    notaCI_Disciplina = IIf(rsCurso.Fields("Nota_CI").Value.ToString <> "" And imtrunca = False, rsCurso.Fields("Nota_CI").Value, "-").ToString
+                                    notaCI_Disciplina = IIf(rsCurso.Fields("Nota_CI").Value.ToString <> "" And CursoN1 = False, rsCurso.Fields("Nota_CI").Value, "-").ToString
                                 Case "AM", "TR", "EF"
                                     notaCI_Disciplina = rsCurso.Fields("ID_Situacao").Value.ToString
                                     VerificaAlinea(rsCurso.Fields("ID_Situacao").Value.ToString, Alineas, TO_Alineas, 1, Conexao, caminho, 1, "", "")
@@ -303,7 +303,7 @@ Partial Public Class trunca042007
                             Else
                                 cNotas_Prova_global_1 = "--"
                             End If
-                            If imtrunca = True Then
+                            If CursoN1 = True Then
                                 Nota_Global = ""
                                 strSQL = "SELECT CurriculosN1.ID_Curriculo, ExamesCursos.ID_Discip, ExamesCursos.ID_Curso, ExamesCursos.ID_Exame "
                                 strSQL = strSQL & "FROM CurriculosN1 INNER JOIN ExamesCursos ON (CurriculosN1.ID_Discip = ExamesCursos.ID_Discip) AND (CurriculosN1.ID_Curso = ExamesCursos.ID_Curso) "
@@ -343,18 +343,18 @@ Partial Public Class trunca042007
                                             ' For a terminal subject, an internal student gets
                                             ' the final grade from CalculaCFD on the CIF and the
                                             ' exam grade. An external student gets the exam
-                                            ' grade itself. tmpFaltas records which case
+                                            ' grade itself. Interno records which case
                                             ' applied, for the pass note below.
                                             If CBool(rsCurso.Fields("Terminal").Value) Then
                                                 If CBool(rsExameSec.Fields("Interno").Value) Then
-                                                    tmpFaltas = True
+                                                    Interno = True
                                                     If Nota_Global <> "" Then
-                                                        esc2 = CalculaCFD(rsCurso.Fields("Nota_CIF").Value.ToString, Nota_Global).ToString
+                                                        CFD = CalculaCFD(rsCurso.Fields("Nota_CIF").Value.ToString, Nota_Global).ToString
                                                     End If
                                                 Else
-                                                    tmpFaltas = False
+                                                    Interno = False
                                                     If Nota_Global <> "" Then
-                                                        esc2 = Nota_Global
+                                                        CFD = Nota_Global
                                                     End If
                                                 End If
                                             End If
@@ -372,14 +372,14 @@ Partial Public Class trunca042007
                                     cNotas_PG_2 = "--"
                                     nNotas_PG_2 = "--"
                                     If CBool(rsCurso.Fields("Terminal").Value) Then
-                                        esc2 = rsCurso.Fields("Nota_CIF").Value.ToString
+                                        CFD = rsCurso.Fields("Nota_CIF").Value.ToString
                                     End If
                                 End If
                                 rsExameGlobal.Close()
                                 ' A non-terminal subject never shows a final grade, whatever
                                 ' was set above.
                                 If Not CBool(rsCurso.Fields("Terminal").Value) Then
-                                    esc2 = "--"
+                                    CFD = "--"
                                 End If
                                 ' A pass or fail note comes from the exam only for a terminal
                                 ' subject taken externally with an exam grade: 10 or more is
@@ -388,7 +388,7 @@ Partial Public Class trunca042007
                                 ' decides.
                                 If CBool(rsCurso.Fields("Terminal").Value) Then
                                     If Nota_Global <> "" Then
-                                        If tmpFaltas = False Then
+                                        If Interno = False Then
                                             If CShort(Nota_Global) >= 10 Then
                                                 Observ2 = "Aprovado"
                                             Else
@@ -430,9 +430,9 @@ Partial Public Class trunca042007
                                 End If
                                 cNotas_PG_2 = rsCurso.Fields("Nota_CE_2").Value.ToString
                                 If String.IsNullOrEmpty(cNotas_PG_2) = False Then
-                                    esc2 = rsCurso.Fields("Nota_CI").Value.ToString
+                                    CFD = rsCurso.Fields("Nota_CI").Value.ToString
                                 Else
-                                    esc2 = "--"
+                                    CFD = "--"
                                     cNotas_PG_2 = "--"
                                 End If
 
@@ -461,7 +461,7 @@ Partial Public Class trunca042007
                                     VerificaAlinea(cNotas3, Alineas, TO_Alineas, 2, Conexao, caminho, 1, "", Ciclo)
                                 End If
                             End If
-                            NotaDisciplina = New subclNotasFaltasD(Num, Ordem, DescrDisc, Ano, Ldto, cNotas1, cNotas2, cNotas3, cNotas_interm1, cNotas_interm2, cNotas_interm3, cNotas_Prova_global_1, notaCI_Disciplina, auxID_Siruacao, cFaltasI, cFaltasJ, cNotas_PG_2, nNotas_PG_2, esc2, CIF, Observ2, DataSituacao, _imtrunca, _imtrunca2, _imtrunca3)
+                            NotaDisciplina = New subclNotasFaltasD(Num, Ordem, DescrDisc, Ano, Turma, cNotas1, cNotas2, cNotas3, cNotas_interm1, cNotas_interm2, cNotas_interm3, cNotas_Prova_global_1, notaCI_Disciplina, auxID_Situacao, cFaltasI, cFaltasJ, cNotas_PG_2, nNotas_PG_2, CFD, CIF, Observ2, DataSituacao, ConsultaWeb1, ConsultaWeb2, ConsultaWeb3)
                             ListaNotas.Add(NotaDisciplina)
                         End If
                         rsCurso.MoveNext()
@@ -474,7 +474,7 @@ Partial Public Class trunca042007
 
                     ' Second pass, "N" courses only, over the student's external exams. For
                     ' each exam it looks for the subject the student is registered in.
-                    If imtrunca = True Then
+                    If CursoN1 = True Then
                         strSQL = "SELECT ExamesSecund.* From ExamesSecund "
                         strSQL = strSQL & "WHERE (((ExamesSecund.Numero)=" & Num & ") AND ((ExamesSecund.AnoLectivo)=" & anolectivo & ") AND ((ExamesSecund.Interno)=0));"
                         rsExameSec.CursorLocation = CursorLocationEnum.adUseClient
@@ -556,7 +556,7 @@ Partial Public Class trunca042007
                 ' No enrolment row for this number in the current year.
                 rsAluno.Close()
                 Observ = "Aluno Inexistente!"
-                Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
+                Resultado = New clNotasFaltasD(Observ, Escola, NAlineas, AlineasFinal, ListaNotasFinal)
                 Return Resultado
             End If
 
@@ -566,7 +566,7 @@ Partial Public Class trunca042007
             Escola.Mail_Escola = mail_escola
 
             ' The returned counter and list are those left by the VerificaAlinea calls.
-            TO_Aluno = TO_Alineas
+            NAlineas = TO_Alineas
             AlineasFinal = Alineas
             ListaNotasFinal = ListaNotas
             ' Enrolment rows were found but gave no listed subject, for example when every
@@ -575,7 +575,7 @@ Partial Public Class trunca042007
                 Observ = "O Aluno não se encontra matriculado no presente Ano Lectivo!"
             End If
 
-            Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
+            Resultado = New clNotasFaltasD(Observ, Escola, NAlineas, AlineasFinal, ListaNotasFinal)
             Conexao.Close()
             Return Resultado
 
@@ -584,7 +584,7 @@ Partial Public Class trunca042007
             ' fields are set only on the success path, so they stay blank here.
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
             Observ = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
-            Resultado = New clNotasFaltasD(Observ, Escola, TO_Aluno, AlineasFinal, ListaNotasFinal)
+            Resultado = New clNotasFaltasD(Observ, Escola, NAlineas, AlineasFinal, ListaNotasFinal)
             Return Resultado
         Finally
             If Conexao.State = ObjectStateEnum.adStateOpen Then Conexao.Close()

@@ -23,7 +23,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Dim FTItemp As Integer
         Dim FTJtemp As Integer
         Dim Ordemtemp As Integer
-        Dim Disciplinatemp As Long
+        Dim Numerotemp As Long
         Dim conne As New Ano_Turma_Regime
         conne.Numero = Numero
         conne.Caminho_Winga = caminho
@@ -34,7 +34,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         listasubNFP = Nothing
         Dim Turmatemp As String = Nothing
         Dim Nome_Disciplinatemp As String = Nothing
-        Dim SitaMatriculatemp As String = Nothing
+        Dim SitMatriculatemp As String = Nothing
         Dim Listasubac As New List(Of subclModulosNotas)
         Dim listaNotasFaltas As New List(Of subclNotasFaltasP)
         Servidor = VerificaServidor(caminho)
@@ -117,23 +117,22 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic)
 
                 While Not rs.EOF
-                    ' Disciplinatemp receives the Numero column, which is the student's process
-                    ' number, not a subject key.
-                    Disciplinatemp = rs.Fields("Numero").Value
+                    ' Numerotemp receives the Numero column, the student's process number.
+                    Numerotemp = rs.Fields("Numero").Value
                     ' The course year is shifted by 9, so year 1 is reported as 10 and year 3 as
                     ' 12.
                     Ano = CInt(rs.Fields("Ano").Value) + 9
                     Turmatemp = rs.Fields("Turma").Value.ToString
                     Ordemtemp = rs.Fields("Ordem").Value
                     Nome_Disciplinatemp = rs.Fields("Disciplina").Value.ToString
-                    SitaMatriculatemp = rs.Fields("SitMatricula").Value.ToString
+                    SitMatriculatemp = rs.Fields("SitMatricula").Value.ToString
                     CargaHoraria = rs.Fields("CargaHoraria").Value
                     ClassFinal = IIf(IsDBNull(rs.Fields("ClassificacaoFinal").Value), 0, rs.Fields("ClassificacaoFinal").Value)
                     FTItemp = CalculaFaltasProf(Numero, rs.Fields("FK_Disciplina").Value, "I", CNN2)
                     FTJtemp = CalculaFaltasProf(Numero, rs.Fields("FK_Disciplina").Value, "J", CNN2)
                     Listasubac = ListaNotasModulos(Numero, rs.Fields("FK_Disciplina").Value, CNN2, caminho)
-                    subNFP = New subclNotasFaltasP(Disciplinatemp, Ano, Turmatemp, Ordemtemp, _
-                    Nome_Disciplinatemp, SitaMatriculatemp, CargaHoraria, ClassFinal, _
+                    subNFP = New subclNotasFaltasP(Numerotemp, Ano, Turmatemp, Ordemtemp, _
+                    Nome_Disciplinatemp, SitMatriculatemp, CargaHoraria, ClassFinal, _
                     FTItemp, FTJtemp, Listasubac)
                     listaNotasFaltas.Add(subNFP)
                     rs.MoveNext()
@@ -190,11 +189,11 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
 
                 While Not rs.EOF
                     Ano = rs.Fields("Ano").Value
-                    Disciplinatemp = rs.Fields("Numero").Value
+                    Numerotemp = rs.Fields("Numero").Value
                     Turmatemp = rs.Fields("Turma").Value.ToString
                     Ordemtemp = rs.Fields("Ordem").Value
                     Nome_Disciplinatemp = rs.Fields("NomeCompleto").Value.ToString
-                    SitaMatriculatemp = rs.Fields("ID_Situacao").Value.ToString
+                    SitMatriculatemp = rs.Fields("ID_Situacao").Value.ToString
                     ClassFinal = 0
                     If Not String.IsNullOrEmpty(rs.Fields("NotaFinal").Value.ToString) Then
                         ClassFinal = rs.Fields("NotaFinal").Value
@@ -219,8 +218,8 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                         FTJtemp = rs3.Fields("Falta_J").Value
                     End If
 
-                    subNFP = New subclNotasFaltasP(Disciplinatemp, Ano, Turmatemp, Ordemtemp, _
-                    Nome_Disciplinatemp, SitaMatriculatemp, CargaHoraria, _
+                    subNFP = New subclNotasFaltasP(Numerotemp, Ano, Turmatemp, Ordemtemp, _
+                    Nome_Disciplinatemp, SitMatriculatemp, CargaHoraria, _
                     ClassFinal, FTItemp, FTJtemp, Listasubac)
                     listaNotasFaltas.Add(subNFP)
                     rs.MoveNext()
@@ -364,7 +363,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Dim NotasProfissionaisModulosListasub As New List(Of subclModulosNotas)
         Dim rs As New ADODB.Recordset
         Dim Sql As String
-        Dim subMomdulosNotas As subclModulosNotas
+        Dim subModulosNotas As subclModulosNotas
         Dim DataNotastemp As Date
         Dim Modulotemp As String
         Dim NumeroModulotemp As Integer
@@ -406,8 +405,8 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                     ' and empties the whole list.
                     NotaModulotemp = CInt(rs.Fields("NotaModulo").Value)
                     NumeroModulotemp = CInt(rs.Fields("NumeroModulo").Value)
-                    subMomdulosNotas = New subclModulosNotas(Numerotemp, DataNotastemp, Modulotemp, NotaModulotemp, NumeroModulotemp)
-                    NotasProfissionaisModulosListasub.Add(subMomdulosNotas)
+                    subModulosNotas = New subclModulosNotas(Numerotemp, DataNotastemp, Modulotemp, NotaModulotemp, NumeroModulotemp)
+                    NotasProfissionaisModulosListasub.Add(subModulosNotas)
                 End If
                 rs.MoveNext()
             End While

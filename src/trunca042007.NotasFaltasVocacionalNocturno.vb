@@ -12,7 +12,7 @@ Partial Public Class trunca042007
         Dim ano, ordem, ano_lectivoNovo, regra1, ID_matrica, turma, nota, Iteracao, ano_tmp As Integer
         Dim usaFaltas As Boolean
         Dim consultaWeb, consultaWeb2, consultaWeb3 As Boolean
-        Dim grupoDisciplina, RegimeTurma, anotacao, linhaEscola As String
+        Dim grupoDisciplina, nome_turma, anotacao, mensagem As String
         Dim alneasAula() As tpAlineas
         Dim ListAnotaAula() As tpAlineas = Nothing 'array de alineas
         Dim objEscola As clEscola
@@ -36,7 +36,7 @@ Partial Public Class trunca042007
         drMod = New ADODB.Recordset
         anotacao = Nothing
         nome_curso = Nothing
-        Dim strSql3, strSql As String
+        Dim strSql3, strConn As String
         Dim legenda_retencao As String = Nothing
         regra1 = 0
         ID_AlunoNovo = 0
@@ -47,14 +47,14 @@ Partial Public Class trunca042007
         listaNotas = Nothing
         objNotasV = New List(Of subclModulosNotasFaltasV)
         objListNotas = New List(Of subclNotasFaltasV)
-        RegimeTurma = Nothing
+        nome_turma = Nothing
         linha = Nothing
         matricula = Nothing
-        strSql = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
-        strSql = strSql + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
-        strSql = strSql + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
+        strConn = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConn = strConn + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
+        strConn = strConn + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
         Try
-            oConn.Open(strSql)
+            oConn.Open(strConn)
             ' The licence is checked before any school or student data is read. On failure the
             ' result holds only the message, an empty school and a Nothing list.
             If VerificarLicenca(oConn, 1005, caminho, False) = False Then
@@ -113,7 +113,7 @@ Partial Public Class trunca042007
                         usaFaltas = IIf(IsDBNull(drNF.Fields("UsaFaltas").Value), False, drNF.Fields("UsaFaltas").Value)
                         turma = IIf(IsDBNull(drNF.Fields("Id_Turma").Value), 0, drNF.Fields("Id_Turma").Value)
                         ano = IIf(IsDBNull(drNF.Fields("Ano").Value), 0, drNF.Fields("Ano").Value)
-                        RegimeTurma = drNF.Fields("Turma").Value.ToString
+                        nome_turma = drNF.Fields("Turma").Value.ToString
                         Dim transita As Boolean = False
                         transita = drNF.Fields("Transita").Value
                         nota = Nothing
@@ -138,7 +138,7 @@ Partial Public Class trunca042007
                         ' One extra query runs per subject row on the same open connection, keyed
                         ' by the student number and that row's subject id.
                         objNotasV = ListaNotasModulosVocacional(Numero, drNF.Fields("ID_Discip").Value.ToString, oConn, caminho)
-                        objNotas = New subclNotasFaltasV(numero_aluno1, ano, RegimeTurma, ordem, disciplina, situacao, nota, objNotasV)
+                        objNotas = New subclNotasFaltasV(numero_aluno1, ano, nome_turma, ordem, disciplina, situacao, nota, objNotasV)
                         objListNotas.Add(objNotas)
                         drNF.MoveNext()
                     End While
@@ -149,7 +149,7 @@ Partial Public Class trunca042007
                     drNF.Close()
                     Return New clNotasFaltasV("Aluno Inexistente!", objEscola, listaNotas)
                 End If
-                linhaEscola = ""
+                mensagem = ""
                 objEscola.Codigo_Escola = codigo_escola
                 objEscola.Nome_escola = nome_escola
                 objEscola.Mail_Escola = mail_escola
@@ -157,9 +157,9 @@ Partial Public Class trunca042007
                 alneasAula = ListAnotaAula
                 listaNotas = objListNotas
                 If listaNotas.Count = 0 Then
-                    linhaEscola = "O Aluno não se encontra matriculado no presente Ano Lectivo!"
+                    mensagem = "O Aluno não se encontra matriculado no presente Ano Lectivo!"
                 End If
-                objNotasFaltas = New clNotasFaltasV(linhaEscola, objEscola, listaNotas)
+                objNotasFaltas = New clNotasFaltasV(mensagem, objEscola, listaNotas)
                 oConn.Close()
                 Return objNotasFaltas
             End If
@@ -181,7 +181,7 @@ Partial Public Class trunca042007
         Dim turma As String
         Dim ordem1, Unidade, ano_lectivoNovo As Integer
         Dim Falta_I, Falta_J As Integer
-        Dim situacao, nome_periodo1, linhaEscola1 As String
+        Dim situacao, disciplina1, mensagem As String
         Dim consultaWeb, consultaWeb2, consultaWeb3 As Boolean
         Dim data_situacao1 As Date
         Dim numero_aluno1 As Long
@@ -203,16 +203,16 @@ Partial Public Class trunca042007
         objEscola1 = New clEscola("", "", "")
         notaFaltas = Nothing
         turma = Nothing
-        nome_periodo1 = Nothing
+        disciplina1 = Nothing
         situacao = Nothing
         listNotasFaltas = New List(Of subclNotasFaltasN)
         Dim strSql4 As String
-        Dim strSql As String
-        strSql = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
-        strSql = strSql + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
-        strSql = strSql + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
+        Dim strConn As String
+        strConn = "Provider=SQLOLEDB.1;Password=" & VerificaCredencial(caminho, "Password", "") & ";"
+        strConn = strConn + "Persist Security Info=True;User ID=" & VerificaCredencial(caminho, "Utilizador", "Trunca") & ";"
+        strConn = strConn + "Initial Catalog=Miretec;Data Source=" + VerificaServidor(caminho)
         Try
-            oConn.Open(strSql)
+            oConn.Open(strConn)
             If VerificarLicenca(oConn, 1005, caminho, False) = False Then
                 Gera_Xml2("Licença Inválida ou inexistente!", caminho)
                 Return New clNotasFaltasN("Licença Inválida ou inexistente!", objEscola1, notaFaltas)
@@ -263,7 +263,7 @@ Partial Public Class trunca042007
                     turma = drMT_Al.Fields("Turma").Value.ToString
 
                     ordem1 = drMT_Al.Fields("Ordem").Value
-                    nome_periodo1 = drMT_Al.Fields("NomeCompleto").Value.ToString
+                    disciplina1 = drMT_Al.Fields("NomeCompleto").Value.ToString
                     Unidade = drMT_Al.Fields("Unidade").Value
                     situacao = drMT_Al.Fields("ID_Situacao").Value.ToString
                     consultaWeb = drMT_Al.Fields("ConsultaWeb1").Value
@@ -291,13 +291,13 @@ Partial Public Class trunca042007
                         Falta_J = drTotFalta.Fields("Falta_J").Value
                     End If
 
-                    objNotasFaltas11 = New subclNotasFaltasN(numero_aluno1, turma, ordem1, nome_periodo1, Unidade, situacao, data_situacao1, Falta_I, Falta_J, consultaWeb, consultaWeb2, consultaWeb3)
+                    objNotasFaltas11 = New subclNotasFaltasN(numero_aluno1, turma, ordem1, disciplina1, Unidade, situacao, data_situacao1, Falta_I, Falta_J, consultaWeb, consultaWeb2, consultaWeb3)
                     listNotasFaltas.Add(objNotasFaltas11)
                     drMT_Al.MoveNext()
                 End While
                 drMT_Al.Close()
                 drTotFalta.Close()
-                linhaEscola1 = ""
+                mensagem = ""
                 objEscola1.Codigo_Escola = codigo_escola
                 objEscola1.Nome_escola = nome_escola
                 objEscola1.Mail_Escola = mail_escola
@@ -305,7 +305,7 @@ Partial Public Class trunca042007
                 ' An empty list still returns a valid object, with the not-enrolled message as its
                 ' text.
                 If notaFaltas.Count = 0 Then
-                    linhaEscola1 = "O Aluno não se encontra matriculado no presente Ano Lectivo!"
+                    mensagem = "O Aluno não se encontra matriculado no presente Ano Lectivo!"
                 End If
                 ' These temporary tables come from the absence totals. They are dropped only on
                 ' this path; after an exception they live until the session ends.
@@ -314,7 +314,7 @@ Partial Public Class trunca042007
                 oConn.Execute("DROP TABLE #Nocturno")
                 oConn.Execute("DROP TABLE #Faltas_temp")
                 oConn.Close()
-                objNotasFaltas = New clNotasFaltasN(linhaEscola1, objEscola1, notaFaltas)
+                objNotasFaltas = New clNotasFaltasN(mensagem, objEscola1, notaFaltas)
                 Return objNotasFaltas
             End If
         Catch ex As Exception

@@ -8,7 +8,7 @@ Partial Public Class trunca042007
     Private Function ListaNotasModulosWinga(ByVal Numero As Long, ByVal Id_Discip As String, ByVal CNN2 As ADODB.Connection, ByVal caminho As String) As List(Of subclModulosNotas)
         Dim Lista As New List(Of subclModulosNotas)
         Dim ListaPassar As List(Of subclModulosNotas)
-        Dim reed As New ADODB.Recordset
+        Dim rs As New ADODB.Recordset
         Dim SQLmodulos As String
         Dim DataNota As Date
         Dim Nota As String
@@ -22,9 +22,9 @@ Partial Public Class trunca042007
         Try
             ' The current school year is taken from the first row of configServidor. Only grades
             ' recorded for that year are returned.
-            reed.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
-            Anolectivo = reed.Fields("anolectivo").Value
-            reed.Close()
+            rs.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            Anolectivo = rs.Fields("anolectivo").Value
+            rs.Close()
 
             SQLmodulos = "SELECT Nocturno.Numero, CURRICULOSNOC.ID_Discip, Nocturno.ID_Situacao as NotaModulo, Nocturno.Unidade as NumeroModulo, Nocturno.DataSituacao as DataNota "
             SQLmodulos = SQLmodulos & "FROM Disciplinas INNER JOIN CURRICULOSNOC ON Disciplinas.ID_Discip = CURRICULOSNOC.ID_Discip "
@@ -36,31 +36,31 @@ Partial Public Class trunca042007
             ' is read into an Integer below.
             SQLmodulos = SQLmodulos & "AND  isnumeric(Nocturno.ID_Situacao)=1 AND Nocturno.ID_Discip='" & Replace(Id_Discip, "'", "''") & "' "
             SQLmodulos = SQLmodulos & "order by Unidade;"
-            reed.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            rs.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
 
-            Do While reed.EOF <> True
+            Do While rs.EOF <> True
 
                 ' Rows with no grade date are skipped. A database null turns into "" through
                 ' ToString.
-                If reed.Fields("DataNota").Value.ToString <> "" Then
-                    Numero_Long = reed.Fields("Numero").Value
-                    DataNota = reed.Fields("DataNota").Value
+                If rs.Fields("DataNota").Value.ToString <> "" Then
+                    Numero_Long = rs.Fields("Numero").Value
+                    DataNota = rs.Fields("DataNota").Value
                     ' Evening-course grades are carried in NotaModulo, so the text grade is always
                     ' empty here.
                     Nota = ""
-                    If Not String.IsNullOrEmpty(reed.Fields("NotaModulo").Value.ToString) Then
-                        NotaModulo = reed.Fields("NotaModulo").Value
+                    If Not String.IsNullOrEmpty(rs.Fields("NotaModulo").Value.ToString) Then
+                        NotaModulo = rs.Fields("NotaModulo").Value
                     End If
 
-                    NumeroModulo = reed.Fields("NumeroModulo").Value
+                    NumeroModulo = rs.Fields("NumeroModulo").Value
 
                     Objeto_NotasModulos = New subclModulosNotas(Numero_Long, DataNota, Nota, NotaModulo, NumeroModulo)
                     Lista.Add(Objeto_NotasModulos)
                 End If
-                reed.MoveNext()
+                rs.MoveNext()
             Loop
-            reed.Close()
+            rs.Close()
 
             ListaPassar = New List(Of subclModulosNotas)
             ListaPassar = Lista
@@ -91,12 +91,12 @@ Partial Public Class trunca042007
         Dim Numero_Long As Long
         Dim Duracao As Integer
         Dim Anolectivo As Int16
-        Dim reed As New ADODB.Recordset
+        Dim rs As New ADODB.Recordset
 
         Try
-            reed.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
-            Anolectivo = reed.Fields("anolectivo").Value
-            reed.Close()
+            rs.Open("select * from configServidor;", CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            Anolectivo = rs.Fields("anolectivo").Value
+            rs.Close()
 
             Dim SQLmodulos As String = "SELECT Matric_Modulos.AnoLectivo, Matric_Modulos.Numero, "
             SQLmodulos = SQLmodulos & "Matric_Modulos.ID_Curriculo, Matric_Modulos.Avaliacao, "
@@ -110,35 +110,35 @@ Partial Public Class trunca042007
             SQLmodulos = SQLmodulos & "AND (Matric_Modulos.AnoLectivo = " & Anolectivo & ") "
             SQLmodulos = SQLmodulos & "and Disciplinas_Modulos.ID_Discip = '" & Replace(Id_Discip, "'", "''") & "' "
             SQLmodulos = SQLmodulos & "order by Modulo;"
-            reed.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            rs.Open(SQLmodulos, CNN2, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
-            Do While reed.EOF <> True
+            Do While rs.EOF <> True
 
-                If reed.Fields("DataAvaliacao").Value.ToString <> "" Then
-                    Numero_Long = reed.Fields("Numero").Value
-                    DataNota = reed.Fields("DataAvaliacao").Value
+                If rs.Fields("DataAvaliacao").Value.ToString <> "" Then
+                    Numero_Long = rs.Fields("Numero").Value
+                    DataNota = rs.Fields("DataAvaliacao").Value
                     ' Absences are counted twice for each module, once for type "I" and once for
                     ' type "J". That means two extra queries per row.
-                    faltasI = CalculaFaltasVocacional(CLng(reed.Fields("Numero").Value), Id_Discip, CInt(reed.Fields("Id_Modulo").Value), Anolectivo, "I", CNN2)
-                    faltasJ = CalculaFaltasVocacional(CLng(reed.Fields("Numero").Value), Id_Discip, CInt(reed.Fields("Id_Modulo").Value), Anolectivo, "J", CNN2)
+                    faltasI = CalculaFaltasVocacional(CLng(rs.Fields("Numero").Value), Id_Discip, CInt(rs.Fields("Id_Modulo").Value), Anolectivo, "I", CNN2)
+                    faltasJ = CalculaFaltasVocacional(CLng(rs.Fields("Numero").Value), Id_Discip, CInt(rs.Fields("Id_Modulo").Value), Anolectivo, "J", CNN2)
 
                     ' A missing evaluation is kept as an empty text grade, not as zero.
-                    If String.IsNullOrEmpty(reed.Fields("Avaliacao").Value.ToString) Then
+                    If String.IsNullOrEmpty(rs.Fields("Avaliacao").Value.ToString) Then
                         Nota = ""
                     Else
-                        Nota = reed.Fields("Avaliacao").Value.ToString
+                        Nota = rs.Fields("Avaliacao").Value.ToString
                     End If
                     ' TemposFormacao and Modulo go into Integers. A null in either throws, and the
                     ' whole result becomes an empty list.
-                    Duracao = reed.Fields("TemposFormacao").Value
-                    NumeroModulo = reed.Fields("Modulo").Value
+                    Duracao = rs.Fields("TemposFormacao").Value
+                    NumeroModulo = rs.Fields("Modulo").Value
 
                     Dim objeto_notasModulos As New subclModulosNotasFaltasV(Numero_Long, DataNota, Duracao, faltasI, faltasJ, Nota, NumeroModulo)
                     Lista.Add(objeto_notasModulos)
                 End If
-                reed.MoveNext()
+                rs.MoveNext()
             Loop
-            reed.Close()
+            rs.Close()
 
             ListaPassar = New List(Of subclModulosNotasFaltasV)
             ListaPassar = Lista
@@ -158,14 +158,14 @@ Partial Public Class trunca042007
     ''' </summary>
     Public Function ListaEstabelecimentos(ByVal caminho As String) As clEstabelecimentos
         Dim CNN As New ADODB.Connection
-        Dim rees As New ADODB.Recordset
+        Dim rs As New ADODB.Recordset
         Dim records2 As New ADODB.Recordset
         Dim Estab_Ensino As String
         Dim ID_Escola As Long
         Dim ListaEsc As List(Of subclEstabelecimentos)
         Dim Anolectivo As Int16
         Dim recordsLinhas As New ADODB.Recordset
-        Dim Linhaestabelecimentos As New clEscola("", "", "")
+        Dim Escola As New clEscola("", "", "")
 
         ListaEsc = New List(Of subclEstabelecimentos)
 
@@ -183,10 +183,10 @@ Partial Public Class trunca042007
             Dim CodigoEscolaLocal As String = ""
             ' A client-side cursor makes RecordCount exact for the establishment query. The cursor
             ' type requested there is then served as a static one.
-            rees.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-            rees.Open("select * from configServidor;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
-            Anolectivo = rees.Fields("anolectivo").Value
-            rees.Close()
+            rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
+            rs.Open("select * from configServidor;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            Anolectivo = rs.Fields("anolectivo").Value
+            rs.Close()
 
             ' Merges both establishment tables. Entries with an empty name are dropped, and
             ' identical pairs are listed once.
@@ -198,53 +198,53 @@ Partial Public Class trunca042007
             SQLCurrSec = SQLCurrSec & "order by ID_Escola"
 
 
-            rees.Open(SQLCurrSec, CNN, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            rs.Open(SQLCurrSec, CNN, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
-            If rees.RecordCount > 0 Then
-                Do While rees.EOF <> True
+            If rs.RecordCount > 0 Then
+                Do While rs.EOF <> True
 
-                    Estab_Ensino = rees.Fields("Estab_Ensino").Value.ToString
-                    ID_Escola = rees.Fields("ID_Escola").Value
+                    Estab_Ensino = rs.Fields("Estab_Ensino").Value.ToString
+                    ID_Escola = rs.Fields("ID_Escola").Value
 
-                    Dim objeto_curso As New subclEstabelecimentos(Estab_Ensino, ID_Escola)
-                    ListaEsc.Add(objeto_curso)
-                    rees.MoveNext()
+                    Dim Estabelecimento As New subclEstabelecimentos(Estab_Ensino, ID_Escola)
+                    ListaEsc.Add(Estabelecimento)
+                    rs.MoveNext()
                 Loop
             End If
-            rees.Close()
+            rs.Close()
             ' Only the first row of Escola is read.
-            rees.Open("select * from Escola;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
+            rs.Open("select * from Escola;", CNN, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
 
-            codigo_escola = rees.Fields("codigonovo").Value
-            nome_escola = rees.Fields("escola").Value.ToString
+            codigo_escola = rs.Fields("codigonovo").Value
+            nome_escola = rs.Fields("escola").Value.ToString
 
             ' A null e-mail is returned as an empty string.
-            If rees.Fields("email").Value Is DBNull.Value Then
+            If rs.Fields("email").Value Is DBNull.Value Then
                 mail_escola = ""
             Else
-                mail_escola = rees.Fields("email").Value
+                mail_escola = rs.Fields("email").Value
             End If
 
-            tipo_escola = rees.Fields("ID_Tipo").Value
+            tipo_escola = rs.Fields("ID_Tipo").Value
 
-            rees.Close()
+            rs.Close()
 
             Dim vasio As String = ""
 
-            Linhaestabelecimentos.Codigo_Escola = codigo_escola
-            Linhaestabelecimentos.Nome_escola = nome_escola
-            Linhaestabelecimentos.Mail_Escola = mail_escola
+            Escola.Codigo_Escola = codigo_escola
+            Escola.Nome_escola = nome_escola
+            Escola.Mail_Escola = mail_escola
 
             ' An empty message means success.
-            Dim objeto2 As New clEstabelecimentos(vasio, Linhaestabelecimentos, ListaEsc)
+            Dim objeto2 As New clEstabelecimentos(vasio, Escola, ListaEsc)
             Return objeto2
 
         Catch ex As Exception
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
-            Dim label As String = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
+            Dim mensagem As String = "Mensagem: " & ex.Message & " Linha: " & ex.StackTrace
             ' On failure the message is returned along with whatever establishments were already
             ' collected. The school's code, name and e-mail may still be empty.
-            Dim objeto3 As New clEstabelecimentos(label, Linhaestabelecimentos, ListaEsc)
+            Dim objeto3 As New clEstabelecimentos(mensagem, Escola, ListaEsc)
             Return objeto3
         Finally
             If CNN.State = ADODB.ObjectStateEnum.adStateOpen Then CNN.Close()
