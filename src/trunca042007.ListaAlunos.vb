@@ -403,12 +403,12 @@ Partial Public Class trunca042007
 
                         NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                        Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                        Sexo = Tabela.Fields("Sexo").Value.ToString
 
                         ' DBNull.ToString gives "", so a student with no course or a Null
                         ' TipoCurso is tagged R. Only VOC and VOCS give V, matching the TipoCurso
                         ' filter of the query.
-                        If CType(Tabela.Fields("TipoCurso").Value.ToString, String) = "VOC" Or CType(Tabela.Fields("TipoCurso").Value.ToString, String) = "VOCS" Then
+                        If Tabela.Fields("TipoCurso").Value.ToString = "VOC" Or Tabela.Fields("TipoCurso").Value.ToString = "VOCS" Then
 
                             Regime_Ensino = "V"
 
@@ -420,10 +420,10 @@ Partial Public Class trunca042007
 
                         If IsDate(Tabela.Fields("BI_Validade").Value) Then BI_Validade = CDate(Tabela.Fields("BI_Validade").Value)
 
-                        Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                        Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                        Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                        Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                        Morada = Tabela.Fields("Residencia").Value.ToString
+                        Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                        Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                        Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                         ' The postal code is the text of Codigo followed by CP3, converted to a
                         ' Long. Codigo "1234" and CP3 "567" give 1234567, and a CP3 of "045" gives
@@ -433,18 +433,18 @@ Partial Public Class trunca042007
                         If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                             If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                 Morada_Codigo_Postal = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
-                                Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                             End If
                         End If
 
-                        Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                        Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                        Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                        Email = Tabela.Fields("EMAIL").Value.ToString
 
                         If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                         If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
 
-                        EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                        NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
+                        EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                        NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
 
                         ' EncEdu decides where the guardian's contact data comes from. For M, P
                         ' and A, the address, postal code and locality are the student's own
@@ -454,13 +454,13 @@ Partial Public Class trunca042007
                         ' (TelefoneEnc, ResidenciaEnc, CP_Enc, CP3_Enc, LocalidadeEnc). The same
                         ' Select is repeated in five result loops and the copies must be kept in
                         ' step.
-                        Select Case CType(Tabela.Fields("EncEdu").Value.ToString, String)
+                        Select Case Tabela.Fields("EncEdu").Value.ToString
 
                             Case "M"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Mae").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Mae").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     ' This test is true for any non-empty ID. So, unlike the
@@ -473,29 +473,29 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case "P"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Pai").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Pai").Value.ToString
 
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
                                         CodigoPostalEncEdu = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
 
                             Case "A"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel").Value.ToString
 
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -503,31 +503,31 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case Else
 
-                                TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
-                                MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
+                                MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
                                 If Not String.IsNullOrEmpty(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString) Then
                                         CodigoPostalEncEdu = CLng(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString)
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
 
 
                         End Select
 
 
                         ' Matric_Ident.TelefoneEnc stands in only when the Select found no phone.
-                        If TelefoneEnc = "" Then TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
+                        If TelefoneEnc = "" Then TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
 
-                        pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                        mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                        NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                        NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                        pai = Tabela.Fields("PAI").Value.ToString
+                        mae = Tabela.Fields("MAE").Value.ToString
+                        NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                        NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                         Cod_Prc_Interno = "Não implementado ainda"
 
@@ -537,11 +537,11 @@ Partial Public Class trunca042007
                         ' Nothing.
                         If String.IsNullOrEmpty(Tabela.Fields("Apagado").Value.ToString) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         ElseIf Not CBool(Tabela.Fields("Apagado").Value) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         End If
 
@@ -731,41 +731,41 @@ Partial Public Class trunca042007
 
                         NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                        Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                        Sexo = Tabela.Fields("Sexo").Value.ToString
 
                         ' Every row from the c1_ tables is tagged R, whatever the regime argument.
                         Regime_Ensino = "R"
 
                         If IsDate(Tabela.Fields("BI_Validade").Value) Then BI_Validade = CDate(Tabela.Fields("BI_Validade").Value)
 
-                        Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                        Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                        Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                        Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                        Morada = Tabela.Fields("Residencia").Value.ToString
+                        Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                        Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                        Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                         If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                             If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                 Morada_Codigo_Postal = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
-                                Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                             End If
                         End If
 
-                        Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                        Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                        Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                        Email = Tabela.Fields("EMAIL").Value.ToString
 
                         If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                         If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
 
-                        EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                        NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
+                        EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                        NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
 
-                        Select Case CType(Tabela.Fields("EncEdu").Value.ToString, String)
+                        Select Case Tabela.Fields("EncEdu").Value.ToString
 
                             Case "M"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Mae").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Mae").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -773,28 +773,28 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case "P"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Pai").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Pai").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
                                         CodigoPostalEncEdu = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
 
                             Case "A"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel").Value.ToString
 
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -802,15 +802,15 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
 
                             Case Else
 
-                                TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
 
 
-                                MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString) Then
@@ -818,26 +818,26 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
 
                         End Select
 
                         ' In this loop the guardian phone chosen in the Select is kept; no later
                         ' line replaces it.
-                        pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                        mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                        NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                        NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                        pai = Tabela.Fields("PAI").Value.ToString
+                        mae = Tabela.Fields("MAE").Value.ToString
+                        NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                        NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                         Cod_Prc_Interno = "Não implementado ainda"
 
                         If String.IsNullOrEmpty(Tabela.Fields("Apagado").Value.ToString) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         ElseIf Not CBool(Tabela.Fields("Apagado").Value) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         End If
 
@@ -973,40 +973,40 @@ Partial Public Class trunca042007
 
                         NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                        Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                        Sexo = Tabela.Fields("Sexo").Value.ToString
 
                         Regime_Ensino = "R"
 
                         If IsDate(Tabela.Fields("BI_Validade").Value) Then BI_Validade = CDate(Tabela.Fields("BI_Validade").Value)
 
-                        Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                        Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                        Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                        Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                        Morada = Tabela.Fields("Residencia").Value.ToString
+                        Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                        Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                        Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                         If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                             If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                 Morada_Codigo_Postal = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
-                                Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                             End If
                         End If
 
-                        Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                        Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                        Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                        Email = Tabela.Fields("EMAIL").Value.ToString
 
                         If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                         If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
 
-                        EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                        NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
+                        EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                        NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
 
-                        Select Case CType(Tabela.Fields("EncEdu").Value.ToString, String)
+                        Select Case Tabela.Fields("EncEdu").Value.ToString
 
                             Case "M"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Mae").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Mae").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1014,26 +1014,26 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case "P"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel_Pai").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel_Pai").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
                                         CodigoPostalEncEdu = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case "A"
 
-                                TelefoneEnc = CType(Tabela.Fields("Telemovel").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("Telemovel").Value.ToString
 
-                                MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1041,12 +1041,12 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                             Case Else
 
-                                TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
-                                MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                                TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
+                                MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
 
                                 If Not String.IsNullOrEmpty(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString) Then
                                     If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString) Then
@@ -1054,24 +1054,24 @@ Partial Public Class trunca042007
                                     End If
                                 End If
 
-                                LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
 
                         End Select
 
-                        pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                        mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                        NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                        NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                        pai = Tabela.Fields("PAI").Value.ToString
+                        mae = Tabela.Fields("MAE").Value.ToString
+                        NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                        NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                         Cod_Prc_Interno = "Não implementado ainda"
 
                         If String.IsNullOrEmpty(Tabela.Fields("Apagado").Value.ToString) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         ElseIf Not CBool(Tabela.Fields("Apagado").Value) Then
 
-                            EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                            EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                         End If
 
@@ -1190,7 +1190,7 @@ Partial Public Class trunca042007
                         ' passes. MoveNext sits outside the If so a skipped row still advances the
                         ' cursor; inside the If the loop would never leave that row. Number and
                         ' Progresso only advance for kept rows.
-                        If CType(Tabela.Fields("regime").Value.ToString, String) = "NOCTURNO" Then
+                        If Tabela.Fields("regime").Value.ToString = "NOCTURNO" Then
 
                             Turma_Ano = Nothing
                             TurmaAluno = Nothing
@@ -1229,10 +1229,10 @@ Partial Public Class trunca042007
                             LocalidadeEnc = Nothing
                             MoradaEnc = Nothing
 
-                            Turma_Ano = CType(Tabela.Fields("Ano").Value.ToString, String)
+                            Turma_Ano = Tabela.Fields("Ano").Value.ToString
                             ' An empty or Null Turma becomes the fixed text "S\ Turma".
                             ' DBNull.ToString is "", so the first test already covers Null.
-                            TurmaAluno = IIf(CType(Tabela.Fields("Turma").Value.ToString, String) = "" Or IsDBNull(Tabela.Fields("turma").Value), "S\ Turma", Tabela.Fields("Turma").Value).ToString
+                            TurmaAluno = IIf(Tabela.Fields("Turma").Value.ToString = "" Or IsDBNull(Tabela.Fields("turma").Value), "S\ Turma", Tabela.Fields("Turma").Value).ToString
 
                             ' These queries do not join Estabelecimentos, so every night and
                             ' professional student gets the Sede establishment read at the start,
@@ -1249,40 +1249,40 @@ Partial Public Class trunca042007
 
                             NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                            Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                            Sexo = Tabela.Fields("Sexo").Value.ToString
 
                             Regime_Ensino = "N"
 
                             If IsDate(Tabela.Fields("BI_Validade").Value) Then BI_Validade = CDate(Tabela.Fields("BI_Validade").Value)
 
-                            Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                            Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                            Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                            Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                            Morada = Tabela.Fields("Residencia").Value.ToString
+                            Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                            Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                            Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                             If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                 If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                     Morada_Codigo_Postal = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
-                                    Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                                 End If
                             End If
 
-                            Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                            Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                            Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                            Email = Tabela.Fields("EMAIL").Value.ToString
 
                             If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                             If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
 
-                            EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                            NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
+                            EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                            NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
 
-                            Select Case CType(Tabela.Fields("EncEdu").Value.ToString, String)
+                            Select Case Tabela.Fields("EncEdu").Value.ToString
 
                                 Case "M"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel_Mae").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel_Mae").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1290,13 +1290,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case "P"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel_Pai").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel_Pai").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1304,13 +1304,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case "A"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1318,13 +1318,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case Else
 
-                                    TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString) Then
@@ -1332,25 +1332,25 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
 
                             End Select
 
 
-                            pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                            mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                            NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                            NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                            pai = Tabela.Fields("PAI").Value.ToString
+                            mae = Tabela.Fields("MAE").Value.ToString
+                            NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                            NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                             Cod_Prc_Interno = "Não implementado ainda"
 
                             If String.IsNullOrEmpty(Tabela.Fields("Apagado").Value.ToString) Then
 
-                                EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                                EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                             ElseIf Not CBool(Tabela.Fields("Apagado").Value) Then
 
-                                EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                                EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                             End If
 
@@ -1476,7 +1476,7 @@ Partial Public Class trunca042007
                         ' As in the night block, the HAVING already limits Sistema to ENSPROF.
                         ' MoveNext stays outside this If so that a skipped row still advances the
                         ' loop.
-                        If CType(Tabela.Fields("regime").Value.ToString, String) = "ENSPROF" Then
+                        If Tabela.Fields("regime").Value.ToString = "ENSPROF" Then
 
                             Turma_Ano = Nothing
                             TurmaAluno = Nothing
@@ -1515,8 +1515,8 @@ Partial Public Class trunca042007
                             LocalidadeEnc = Nothing
                             MoradaEnc = Nothing
 
-                            Turma_Ano = CType(Tabela.Fields("Ano").Value.ToString, String)
-                            TurmaAluno = IIf(CType(Tabela.Fields("Turma").Value.ToString, String) = "" Or IsDBNull(Tabela.Fields("turma").Value), "S\ Turma", Tabela.Fields("Turma").Value).ToString
+                            Turma_Ano = Tabela.Fields("Ano").Value.ToString
+                            TurmaAluno = IIf(Tabela.Fields("Turma").Value.ToString = "" Or IsDBNull(Tabela.Fields("turma").Value), "S\ Turma", Tabela.Fields("Turma").Value).ToString
 
                             Est_Ensino = Est_Ensino_Sede
 
@@ -1530,7 +1530,7 @@ Partial Public Class trunca042007
 
                             NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                            Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                            Sexo = Tabela.Fields("Sexo").Value.ToString
 
                             ' Rows from this block are tagged N, the same as the night block. Only
                             ' the separate professional server block sets P.
@@ -1538,34 +1538,34 @@ Partial Public Class trunca042007
 
                             If IsDate(Tabela.Fields("BI_Validade").Value) Then BI_Validade = CDate(Tabela.Fields("BI_Validade").Value)
 
-                            Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                            Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                            Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                            Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                            Morada = Tabela.Fields("Residencia").Value.ToString
+                            Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                            Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                            Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                             If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                 If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                     Morada_Codigo_Postal = CLng(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString)
-                                    Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                                 End If
                             End If
 
-                            Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                            Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                            Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                            Email = Tabela.Fields("EMAIL").Value.ToString
 
                             If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                             If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
 
-                            EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                            NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
+                            EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                            NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
 
-                            Select Case CType(Tabela.Fields("EncEdu").Value.ToString, String)
+                            Select Case Tabela.Fields("EncEdu").Value.ToString
 
                                 Case "M"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel_Mae").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel_Mae").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1573,13 +1573,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case "P"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel_Pai").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel_Pai").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1587,13 +1587,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case "A"
 
-                                    TelefoneEnc = CType(Tabela.Fields("Telemovel").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("Telemovel").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("Residencia").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("Residencia").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("Codigo").Value.ToString + Tabela.Fields("CP3").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal").Value.ToString) Then
@@ -1601,13 +1601,13 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("Localidade").Value.ToString
 
                                 Case Else
 
-                                    TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
+                                    TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
 
-                                    MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                                    MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
 
                                     If Not String.IsNullOrEmpty(Tabela.Fields("CP_Enc").Value.ToString + Tabela.Fields("CP3_Enc").Value.ToString) Then
                                         If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" OrElse Not String.IsNullOrEmpty(Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString) Then
@@ -1615,25 +1615,25 @@ Partial Public Class trunca042007
                                         End If
                                     End If
 
-                                    LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                    LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
 
                             End Select
 
 
-                            pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                            mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                            NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                            NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                            pai = Tabela.Fields("PAI").Value.ToString
+                            mae = Tabela.Fields("MAE").Value.ToString
+                            NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                            NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                             Cod_Prc_Interno = "Não implementado ainda"
 
                             If String.IsNullOrEmpty(Tabela.Fields("Apagado").Value.ToString) Then
 
-                                EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                                EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                             ElseIf Not CBool(Tabela.Fields("Apagado").Value) Then
 
-                                EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                                EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
                             End If
 
@@ -1787,7 +1787,7 @@ Partial Public Class trunca042007
                         ' This reverses the shift applied to the filter: Ano 1 gives "10" and Ano
                         ' 3 gives "12". A Null Ano makes CInt raise.
                         Turma_Ano = CType(CInt(Tabela.Fields("Ano").Value) + 9, String)
-                        TurmaAluno = CType(Tabela.Fields("turma").Value.ToString, String)
+                        TurmaAluno = Tabela.Fields("turma").Value.ToString
                         Est_Ensino = Est_Ensino_Sede
 
                         NumeroProcesso = CLng(Tabela.Fields("Numero").Value)
@@ -1800,7 +1800,7 @@ Partial Public Class trunca042007
 
                         NomeAluno = Tabela.Fields("Nome").Value.ToString
 
-                        Sexo = CType(Tabela.Fields("Sexo").Value.ToString, String)
+                        Sexo = Tabela.Fields("Sexo").Value.ToString
 
                         Regime_Ensino = "P"
 
@@ -1808,10 +1808,10 @@ Partial Public Class trunca042007
                         ' Data_BI.
                         If IsDate(Tabela.Fields("Data_BI").Value) Then BI_Validade = CDate(Tabela.Fields("Data_BI").Value)
 
-                        Morada = CType(Tabela.Fields("Residencia").Value.ToString, String)
-                        Telefone1 = CType(Tabela.Fields("TELEFONE1").Value.ToString, String)
-                        Telefone2 = CType(Tabela.Fields("TELEFONE2").Value.ToString, String)
-                        Telefone3 = CType(Tabela.Fields("TELEFONE3").Value.ToString, String)
+                        Morada = Tabela.Fields("Residencia").Value.ToString
+                        Telefone1 = Tabela.Fields("TELEFONE1").Value.ToString
+                        Telefone2 = Tabela.Fields("TELEFONE2").Value.ToString
+                        Telefone3 = Tabela.Fields("TELEFONE3").Value.ToString
 
                         ' Here Morada_Codigo_Postal holds the ID_Codigo_Postal key itself, not the
                         ' Codigo and CP3 digits the other blocks build. Localidade is only read
@@ -1821,12 +1821,12 @@ Partial Public Class trunca042007
 
                             If Tabela.Fields("ID_Codigo_Postal").Value.ToString <> "0" Then
                                 Morada_Codigo_Postal = CLng(Tabela.Fields("ID_Codigo_Postal").Value)
-                                Morada_Localidade = CType(Tabela.Fields("Localidade").Value.ToString, String)
+                                Morada_Localidade = Tabela.Fields("Localidade").Value.ToString
                             End If
                         End If
 
-                        Telemovel = CType(Tabela.Fields("Telemovel").Value.ToString, String)
-                        Email = CType(Tabela.Fields("EMAIL").Value.ToString, String)
+                        Telemovel = Tabela.Fields("Telemovel").Value.ToString
+                        Email = Tabela.Fields("EMAIL").Value.ToString
 
                         If Not IsDBNull(Tabela.Fields("ID_Naturalidade").Value) Then ID_Naturalidade = CLng(Tabela.Fields("ID_Naturalidade").Value)
                         If Not IsDBNull(Tabela.Fields("ID_Nacionalidade").Value) Then ID_Nacionalidade = CLng(Tabela.Fields("ID_Nacionalidade").Value)
@@ -1834,28 +1834,28 @@ Partial Public Class trunca042007
                         ' EncEdu here is the Parentesco text from D_ParentescoMISI, not an M, P or
                         ' A code. No Select on EncEdu is applied: the guardian's phone and address
                         ' always come from D_EncarregadoEducacao.
-                        EncEdu = CType(Tabela.Fields("EncEdu").Value.ToString, String)
-                        NomeEnc = CType(Tabela.Fields("NomeEnc").Value.ToString, String)
-                        TelefoneEnc = CType(Tabela.Fields("TelefoneEnc").Value.ToString, String)
-                        MoradaEnc = CType(Tabela.Fields("ResidenciaEnc").Value.ToString, String)
+                        EncEdu = Tabela.Fields("EncEdu").Value.ToString
+                        NomeEnc = Tabela.Fields("NomeEnc").Value.ToString
+                        TelefoneEnc = Tabela.Fields("TelefoneEnc").Value.ToString
+                        MoradaEnc = Tabela.Fields("ResidenciaEnc").Value.ToString
 
                         If Not IsDBNull(Tabela.Fields("ID_Codigo_Postal_Enc").Value) Then
 
                             If Tabela.Fields("ID_Codigo_Postal_Enc").Value.ToString <> "0" Then
                                 CodigoPostalEncEdu = CLng(Tabela.Fields("ID_Codigo_Postal_Enc").Value)
-                                LocalidadeEnc = CType(Tabela.Fields("LocalidadeEnc").Value.ToString, String)
+                                LocalidadeEnc = Tabela.Fields("LocalidadeEnc").Value.ToString
                             End If
                         End If
 
-                        pai = CType(Tabela.Fields("PAI").Value.ToString, String)
-                        mae = CType(Tabela.Fields("MAE").Value.ToString, String)
-                        NFiscalPAI = CType(Tabela.Fields("NFiscalPAI").Value.ToString, String)
-                        NFiscalMAE = CType(Tabela.Fields("NFiscalMAE").Value.ToString, String)
+                        pai = Tabela.Fields("PAI").Value.ToString
+                        mae = Tabela.Fields("MAE").Value.ToString
+                        NFiscalPAI = Tabela.Fields("NFiscalPAI").Value.ToString
+                        NFiscalMAE = Tabela.Fields("NFiscalMAE").Value.ToString
 
                         Cod_Prc_Interno = "Não implementado ainda"
                         ' EscalaoASE comes from M_Matricula with no Apagado test, and the ausentar
                         ' flags stay False.
-                        EscalaoAsE = CType(Tabela.Fields("EscalaoASE").Value.ToString, String)
+                        EscalaoAsE = Tabela.Fields("EscalaoASE").Value.ToString
 
 
                         Dim Aluno As New subclAluno(Turma_Ano, TurmaAluno, Est_Ensino, Cod_Prc_Interno, NumeroProcesso, NomeAluno, Nascimento, BI, NFiscal, BI_Validade, Morada, Morada_Codigo_Postal, Morada_Localidade, Telefone1, Telefone2, Telefone3, Telemovel, Email, Sexo, Regime_Ensino, ID_Naturalidade, ID_Nacionalidade, EncEdu, NomeEnc, TelefoneEnc, pai, mae, NFiscalPAI, NFiscalMAE, EscalaoAsE, id_ausentar, id_ausentaralmoco, id_ausentarultimo, CodigoPostalEncEdu, MoradaEnc, LocalidadeEnc)
