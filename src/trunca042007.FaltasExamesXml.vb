@@ -18,7 +18,6 @@ Partial Public Class trunca042007
     ''' "999999" on any error, so callers must tell these apart from a real count.
     ''' </summary>
     Private Function NumeroTurmas_2_3_S_P_N(ByVal Regime As String, ByVal caminho As String) As String
-        Dim cnnODBC As New ADODB.Stream
         Dim cnn2 As ADODB.Connection : cnn2 = New ADODB.Connection
         Dim rsT_Conn As ADODB.Recordset : rsT_Conn = New ADODB.Recordset
         Dim Rs_Ciclo As ADODB.Recordset : Rs_Ciclo = New ADODB.Recordset

@@ -62,21 +62,15 @@ Partial Public Class trunca042007
         Dim Number As Integer
 
         Dim DataBase As ADODB.Connection
-        Dim Tabela, tabela2, tabela3 As ADODB.Recordset
-
-        Dim tsFileStream As New ADODB.Stream
+        Dim Tabela As ADODB.Recordset
 
         Dim pos1 As Short
-
-        Dim Nome_Servidor As String
 
         Dim linkedserver As String
 
 
         DataBase = New ADODB.Connection
         Tabela = New ADODB.Recordset
-        tabela2 = New ADODB.Recordset
-        tabela3 = New ADODB.Recordset
 
         Number = 0
 
@@ -152,8 +146,6 @@ Partial Public Class trunca042007
                     DataBase.Execute(linkedserver)
                 End SyncLock
             End If
-
-            Nome_Servidor = ""
 
             ' AnoLectivo is taken from the first row of configServidor and inserted as a number
             ' into the filters below. With no row, the field read fails at EOF and the export ends

@@ -401,8 +401,4 @@ Namespace ADODB
         Public Property Value As Object
     End Class
 
-    ' Created by the code and never used.
-    Public Class Stream
-    End Class
-
 End Namespace
