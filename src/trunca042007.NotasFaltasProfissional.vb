@@ -24,9 +24,6 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
         Dim FTJtemp As Integer
         Dim Ordemtemp As Integer
         Dim Numerotemp As Long
-        Dim conne As New Ano_Turma_Regime
-        conne.Numero = Numero
-        conne.Caminho_Winga = caminho
         Dim Ano_Lectivo As Integer
         Escola = New clEscola("", "", "")
         Dim ListaNFP As clNotasFaltasP
@@ -411,9 +408,7 @@ Public Function GerarNF_Aluno_Profissional(ByVal Numero As Long, ByVal caminho A
                 rs.MoveNext()
             End While
             rs.Close()
-            Dim lista As New List(Of subclModulosNotas)
-            lista = NotasProfissionaisModulosListasub
-            Return lista
+            Return NotasProfissionaisModulosListasub
         Catch ex As Exception
             Gera_Xml2(("Mensagem: " + (ex.Message + (" Linha: " + ex.StackTrace))), caminho)
             Return New List(Of subclModulosNotas)

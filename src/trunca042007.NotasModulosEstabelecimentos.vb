@@ -7,7 +7,6 @@ Partial Public Class trunca042007
     ''' </summary>
     Private Function ListaNotasModulosWinga(ByVal Numero As Long, ByVal Id_Discip As String, ByVal CNN2 As ADODB.Connection, ByVal caminho As String) As List(Of subclModulosNotas)
         Dim Lista As New List(Of subclModulosNotas)
-        Dim ListaPassar As List(Of subclModulosNotas)
         Dim rs As New ADODB.Recordset
         Dim SQLmodulos As String
         Dim DataNota As Date
@@ -62,10 +61,7 @@ Partial Public Class trunca042007
             Loop
             rs.Close()
 
-            ListaPassar = New List(Of subclModulosNotas)
-            ListaPassar = Lista
-
-            Return ListaPassar
+            Return Lista
         Catch ex As Exception
             ' Any failure is logged through Gera_Xml2 and gives an empty list. Callers cannot tell
             ' an error apart from a student with no grades.
@@ -82,7 +78,6 @@ Partial Public Class trunca042007
     ''' </summary>
     Private Function ListaNotasModulosVocacional(ByVal Numero As Long, ByVal Id_Discip As String, ByVal CNN2 As ADODB.Connection, ByVal caminho As String) As List(Of subclModulosNotasFaltasV)
         Dim Lista As New List(Of subclModulosNotasFaltasV)
-        Dim ListaPassar As List(Of subclModulosNotasFaltasV)
         Dim DataNota As Date
         Dim NumeroModulo As Integer
         Dim faltasI As Integer
@@ -140,10 +135,7 @@ Partial Public Class trunca042007
             Loop
             rs.Close()
 
-            ListaPassar = New List(Of subclModulosNotasFaltasV)
-            ListaPassar = Lista
-
-            Return ListaPassar
+            Return Lista
         Catch ex As Exception
             ' As in the evening-course reader, an error gives an empty list after logging.
             Gera_Xml2("Mensagem: " & ex.Message & " Linha: " & ex.StackTrace, caminho)
@@ -229,14 +221,12 @@ Partial Public Class trunca042007
 
             rs.Close()
 
-            Dim vasio As String = ""
-
             Escola.Codigo_Escola = codigo_escola
             Escola.Nome_escola = nome_escola
             Escola.Mail_Escola = mail_escola
 
             ' An empty message means success.
-            Dim objeto2 As New clEstabelecimentos(vasio, Escola, ListaEsc)
+            Dim objeto2 As New clEstabelecimentos("", Escola, ListaEsc)
             Return objeto2
 
         Catch ex As Exception
